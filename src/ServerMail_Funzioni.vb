@@ -12,7 +12,7 @@ Module ServerMail_Funzioni
     Public Function LeggiComandiMailServer(ByVal sFileCmd As String) As Boolean
         Dim sNomeFileStat As String
         Dim sFileStat As String
-        Dim myStreamWriter1 As IO.StreamWriter
+        Dim myStreamWriter1 As System.IO.StreamWriter
         Dim bConfermaRicezione As Boolean
         Dim i As Integer
         Dim sEstensione As String
@@ -117,7 +117,7 @@ Module ServerMail_Funzioni
                     Dim part = CType(attachment, MimePart)
                     Dim filename As String = Path.GetFileName(part.FileName)
 
-                    Using stream As FileStream = IO.File.Create(Path.Combine("c:\bratator\netserver", filename))
+                    Using stream As FileStream = System.IO.File.Create(Path.Combine("c:\bratator\netserver", filename))
                         part.Content.DecodeTo(stream, CancellationToken.None)
                         sFilePath = "c:\bratator\netserver" & "\" & filename
                     End Using

@@ -1,7 +1,7 @@
 Public Class frmInfo
 
     Private Sub frmInfo_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-
+        TimerProgressBar.Start()
     End Sub
 
     Private Sub TimerProgressBar_Tickc(sender As Object, e As EventArgs) Handles TimerProgressBar.Tick

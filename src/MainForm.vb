@@ -1,0 +1,51 @@
+Imports System.IO
+
+Public Class MainForm
+
+    Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Try
+            ' impostazioni nelle variabili globali
+            USER_FTP = My.Settings.USER_FTP
+            PASSWORD_FTP = My.Settings.PASSWORD_FTP
+            USER_MAIL = My.Settings.USER_MAIL
+            PASSWORD_MAIL = My.Settings.PASSWORD_MAIL
+            INFO_RAGIONE_SOCIALE = My.Settings.RAGIONE_SOCIALE
+            INFO_NOME_PC = My.Settings.NOME_PC
+            INFO_NUMERO_HARD_DISK = My.Settings.NUMERO_HARD_DISK
+            sAreaAppoggio = My.Settings.AREA_APPOGGIO
+            AREA_LAVORO_PROGRAMMA = My.Settings.AREA_LAVORO_PROGRAMMA
+
+            ' cartelle di lavoro
+            For Each sCartella As String In {"c:/bratator/netserver/ftp_server", "c:/bratator/netserver/MailServer",
+                                             "c:/bratator/netserver/MailServerRisp", sAreaAppoggio, AREA_LAVORO_PROGRAMMA & "/Excel"}
+                Directory.CreateDirectory(sCartella)
+            Next
+
+            DisplayList("NetServer", "avviato")
+            TimerControllo.Start()
+        Catch ex As Exception
+            VisualizzaErrori("MainForm Load", ex.Message)
+        End Try
+    End Sub
+
+    ' i job trovati nelle cartelle, a timer fermo: i job chiamano DoEvents
+    Private Sub TimerControllo_Tick(sender As Object, e As EventArgs) Handles TimerControllo.Tick
+        TimerControllo.Stop()
+        Try
+            If UPLOAD_IN_CORSO Or DOWNLOAD_IN_CORSO Then Exit Try
+
+        Catch ex As Exception
+            VisualizzaErrori("MainForm Timer", ex.Message)
+        Finally
+            TimerControllo.Start()
+        End Try
+    End Sub
+
+    ' numero progressivo che resta tra un avvio e l'altro
+    Public Function GeneraCodiceProgressivo() As Long
+        My.Settings.CODICE_PROGRESSIVO = My.Settings.CODICE_PROGRESSIVO + 1
+        My.Settings.Save()
+        Return My.Settings.CODICE_PROGRESSIVO
+    End Function
+
+End Class
