@@ -55,7 +55,7 @@ Module Excel_Funzioni
 
             ShowInfo("Sto leggendo il Testo excel", 0, 0)
 
-            sFileToWorkbook = "C:\BrataTor\Matrice_AL56.xlsm"
+            sFileToWorkbook = "c:/bratator/Matrice_AL56.xlsm"
             bNoData = False
             sAzione = ""
             sNomeAccount = ""
@@ -316,7 +316,7 @@ Module Excel_Funzioni
 
             sIDOperazione = MainForm.GeneraCodiceProgressivo()
             ' A progressive code keeps output names distinct across runs.
-            sFileExcelTest = AREA_LAVORO_PROGRAMMA & "\Excel\FileExcel" & sIDOperazione & ".xlsx"
+            sFileExcelTest = AREA_LAVORO_PROGRAMMA & "/Excel/FileExcel" & sIDOperazione & ".xlsx"
 
             If bOpenExcel = True Then
 
@@ -616,7 +616,7 @@ Module Excel_Funzioni
             arrValCelle = objExcelRange.Value2
 
             'Registro file testo da restituire all'utente
-            Using objFileOutput As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter("c:\bratator\NetServer\FileRipExcel.xxx", False)
+            Using objFileOutput As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter("c:/bratator/netserver/FileRipExcel.xxx", False)
 
                 For i As Integer = 1 To nr
                     Dim sRigaFile As String = ""
@@ -641,9 +641,9 @@ Module Excel_Funzioni
         Finally
             ' The requesting application learns the outcome from which copy appears, .ok or .Nok.
             If LeggiFileExcel = True Then
-                My.Computer.FileSystem.CopyFile("c:\bratator\NetServer\FileRipExcel.xxx", "c:\bratator\NetServer\FileRipExcel.ok", True)
+                My.Computer.FileSystem.CopyFile("c:/bratator/netserver/FileRipExcel.xxx", "c:/bratator/netserver/FileRipExcel.ok", True)
             Else
-                My.Computer.FileSystem.CopyFile("c:\bratator\NetServer\FileRipExcel.xxx", "c:\bratator\NetServer\FileRipExcel.Nok", True)
+                My.Computer.FileSystem.CopyFile("c:/bratator/netserver/FileRipExcel.xxx", "c:/bratator/netserver/FileRipExcel.Nok", True)
             End If
 
             If objExcelRange Is Nothing = False Then

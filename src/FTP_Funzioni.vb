@@ -28,20 +28,20 @@ Module FTP_Funzioni
                     MkDir(FileScambio.AreaZipToCompress)
                 End If
 
-                My.Computer.FileSystem.CopyFile(sFileCmd, FileScambio.AreaZipToCompress & "\" & "FileComandi.txt",
+                My.Computer.FileSystem.CopyFile(sFileCmd, FileScambio.AreaZipToCompress & "/" & "FileComandi.txt",
                                                         True)
                 If FileScambio.LocalFileName <> "" Then
 
                     My.Computer.FileSystem.CopyFile(
-                        FileScambio.LocalPath & "\" & FileScambio.LocalFileName,
-                        FileScambio.AreaZipToCompress & "\" & FileScambio.LocalFileName,
+                        FileScambio.LocalPath & "/" & FileScambio.LocalFileName,
+                        FileScambio.AreaZipToCompress & "/" & FileScambio.LocalFileName,
                         True)
                 End If
-                If File.Exists("c:\bratator\netserver\FileComandi.zip") Then
-                    Kill("c:\bratator\netserver\FileComandi.zip")
+                If File.Exists("c:/bratator/netserver/FileComandi.zip") Then
+                    Kill("c:/bratator/netserver/FileComandi.zip")
                 End If
-                ZipFile.CreateFromDirectory(FileScambio.AreaZipToCompress, "c:\bratator\netserver\FileComandi.zip")
-                DisplayList("ZIP create folder", "c:\bratator\netserver\FileComandi.zip")
+                ZipFile.CreateFromDirectory(FileScambio.AreaZipToCompress, "c:/bratator/netserver/FileComandi.zip")
+                DisplayList("ZIP create folder", "c:/bratator/netserver/FileComandi.zip")
 
             End If
             '''''''''''''''''''''''''''''''''''''''''
@@ -50,13 +50,13 @@ Module FTP_Funzioni
                 If FileScambio.Comando = "InvioFE" Then
                     ' file nell'area di invio
                     DisplayList("Send Invoice",
-                        FileScambio.LocalPath & "\" & FileScambio.LocalFileName)
+                        FileScambio.LocalPath & "/" & FileScambio.LocalFileName)
                     InviaFileFattura(FileScambio.LocalFileName, FileScambio.LocalPath, sFileCmd)
 
                 ElseIf FileScambio.Comando = "Rx_FE_Passive" Then
                     ' file nell'area di invio
                     DisplayList("Receive passive Invoice",
-                        FileScambio.LocalPath & "\" & FileScambio.LocalFileName)
+                        FileScambio.LocalPath & "/" & FileScambio.LocalFileName)
                     RiceviFatturePassive(sFileCmd)
                 End If
                 '''''''''''''''''''''''''''''
@@ -67,7 +67,7 @@ Module FTP_Funzioni
                 ' sul server io lo rinomino NomeAzienda_Id_Computer.zip   
                 ' essendo la seconda parte fissa potrà tenere: azienda e actecor                                            
                 DisplayList("CMD UpLoad file", FileScambio.NomeFileZIP)
-                bRisposta = UpLoadFileFTP(sRemoteFile, "c:\bratator\netserver\" & "FileComandi.zip")
+                bRisposta = UpLoadFileFTP(sRemoteFile, "c:/bratator/netserver/" & "FileComandi.zip")
             End If
 
             Return True
@@ -165,16 +165,16 @@ Module FTP_Funzioni
             Call DisplayList("End UpLoad:" & MainForm.TxtRemotePath.Text & "/" & MainForm.TxtNomeFile.Text, Response)
             Kill(MainForm.TxtLocalPath.Text)
             If MainForm.TxtDeleteFile.Text = "Vero" Then
-                If File.Exists("c:\bratator\netserver\ftp_server\" & sNomeFileZip) Then
-                    Kill("c:\bratator\netserver\ftp_server\" & sNomeFileZip)
+                If File.Exists("c:/bratator/netserver/ftp_server/" & sNomeFileZip) Then
+                    Kill("c:/bratator/netserver/ftp_server/" & sNomeFileZip)
                 End If
-                Call DisplayList("Delete:", "c:\bratator\netserver\ftp_server\" & sNomeFileZip)
+                Call DisplayList("Delete:", "c:/bratator/netserver/ftp_server/" & sNomeFileZip)
             End If
 
             ' crea file OK
             Dim fileReader As System.IO.StreamWriter
             fileReader = My.Computer.FileSystem.OpenTextFileWriter(
-                    "c:\bratator\netserver\ftp_server\" & Replace(UCase(sNomeFileZip), ".ZIP", ".OK"), True)
+                    "c:/bratator/netserver/ftp_server/" & Replace(UCase(sNomeFileZip), ".ZIP", ".OK"), True)
             fileReader.WriteLine("OK")
             fileReader.Close()
 
@@ -183,7 +183,7 @@ Module FTP_Funzioni
         Catch ex As WebException
             Dim fileReader As System.IO.StreamWriter
             fileReader = My.Computer.FileSystem.OpenTextFileWriter(
-                "c:\bratator\netserver\ftp_server\Problemi.nok", True)
+                "c:/bratator/netserver/ftp_server/Problemi.nok", True)
             fileReader.WriteLine("NOK")
             fileReader.Close()
             VisualizzaErrori("Web ex fine upload", ex.Message)
@@ -191,7 +191,7 @@ Module FTP_Funzioni
         Catch ex As Exception
             Dim fileReader As System.IO.StreamWriter
             fileReader = My.Computer.FileSystem.OpenTextFileWriter(
-                "c:\bratator\netserver\ftp_server\Problemi.nok", True)
+                "c:/bratator/netserver/ftp_server/Problemi.nok", True)
             fileReader.WriteLine("NOK")
             fileReader.Close()
             VisualizzaErrori("FTP_Funz fineuploadFileFtp", ex.Message)
@@ -212,7 +212,7 @@ Module FTP_Funzioni
             MainForm.TxtNomeFile.Text = sNomeFile
             MainForm.TxtDeleteFile.Text = IIf(bDelete, "Vero", "Falso")
             MainForm.TxtTipoOperazione.Text = sTipoOperazione
-            Dim sFileTemp = "c:\bratator\netserver\" & "TempFile.txt"
+            Dim sFileTemp = "c:/bratator/netserver/" & "TempFile.txt"
             If File.Exists(sFileTemp) Then
                 Kill(sFileTemp)
             End If
@@ -257,9 +257,9 @@ Module FTP_Funzioni
         Dim sFileTemp As String
         Dim SrvUri As String
         Dim sTempFile As String
-        sFileTemp = "c:\bratator\netserver\" & "TempFile.txt"
-        SrvUri = MainForm.TxtLocalPath.Text & "\" & MainForm.TxtNomeFile.Text
-        sTempFile = MainForm.TxtLocalPath.Text & "\" & "FileTemp.txt"
+        sFileTemp = "c:/bratator/netserver/" & "TempFile.txt"
+        SrvUri = MainForm.TxtLocalPath.Text & "/" & MainForm.TxtNomeFile.Text
+        sTempFile = MainForm.TxtLocalPath.Text & "/" & "FileTemp.txt"
         Try
             If sRigaFile <> "" Then
                 If File.Exists(sTempFile) Then
@@ -403,7 +403,7 @@ Module FTP_Funzioni
 
             'allega il file dei dati al file comandi
             '-------------------------------------------------------------------------
-            bRisposta = LeggiFileComandi(sAreaAppoggio & "\FileComandi.txt")    ' copia le info dai file comandi nella class
+            bRisposta = LeggiFileComandi(sAreaAppoggio & "/FileComandi.txt")    ' copia le info dai file comandi nella class
 
 
             ' prendi il file tracking e aggiorna  dati
@@ -436,7 +436,7 @@ Module FTP_Funzioni
                 Dim fileReader As System.IO.StreamWriter
                 ''in sovrascrittura true 
                 fileReader = New System.IO.StreamWriter(
-                            "c:\bratator\Gruppo.txt", False, System.Text.Encoding.Default)
+                            "c:/bratator/Gruppo.txt", False, System.Text.Encoding.Default)
 
                 selectGruppo = "SELECT * FROM Gruppi WHERE NomeGruppo = ? "
 
@@ -477,14 +477,14 @@ Module FTP_Funzioni
                     Directory.Delete(sAreaAppoggio, True)
                     MkDir(sAreaAppoggio)
 
-                    File.Copy("C:\bratator\Gruppo.txt", sAreaAppoggio & "\Gruppo.txt")
-                    ScriviFileComandi(sAreaAppoggio & "\FileComandi.txt")
-                    If File.Exists("c:\bratator\netserver\FileComandi.zip") Then
-                        Kill("c:\bratator\netserver\FileComandi.zip")
+                    File.Copy("c:/bratator/Gruppo.txt", sAreaAppoggio & "/Gruppo.txt")
+                    ScriviFileComandi(sAreaAppoggio & "/FileComandi.txt")
+                    If File.Exists("c:/bratator/netserver/FileComandi.zip") Then
+                        Kill("c:/bratator/netserver/FileComandi.zip")
                     End If
-                    ZipFile.CreateFromDirectory(sAreaAppoggio, "c:\bratator\netserver\FileComandi.zip")
+                    ZipFile.CreateFromDirectory(sAreaAppoggio, "c:/bratator/netserver/FileComandi.zip")
 
-                    bRisposta = SendMail("", "", sRagioneSociale & "_" & sNomePC & "_" & sNumHD, "CREA GRUPPO", "c:\bratator\netserver\FileComandi.zip", "", "", True)
+                    bRisposta = SendMail("", "", sRagioneSociale & "_" & sNomePC & "_" & sNumHD, "CREA GRUPPO", "c:/bratator/netserver/FileComandi.zip", "", "", True)
 
                 End While
 
@@ -508,7 +508,7 @@ Module FTP_Funzioni
 
             'allega il file dei dati al file comandi
             '-------------------------------------------------------------------------
-            bRisposta = LeggiFileComandi(sAreaAppoggio & "\FileComandi.txt")    ' copia le info dai file comandi nella class
+            bRisposta = LeggiFileComandi(sAreaAppoggio & "/FileComandi.txt")    ' copia le info dai file comandi nella class
 
 
             Using conn As New OleDbConnection(connectionString)

@@ -21,7 +21,7 @@ Module ModuleFE
         Try
             ' The whole file is sent as Base64. Its alphabet (A-Z, a-z, 0-9, +, /, =) needs no
             ' JSON escaping, which is why plain interpolation into the request string below works.
-            Dim STR_B64 = Convert.ToBase64String(File.ReadAllBytes(sSoloPath & "\" & sSoloNomeFileXML))
+            Dim STR_B64 = Convert.ToBase64String(File.ReadAllBytes(sSoloPath & "/" & sSoloNomeFileXML))
             Dim RisultatoFunz As String
             Dim Risposta As Object
 
@@ -34,11 +34,10 @@ Module ModuleFE
             ' resets it. It is exactly "OK:" on success and "NOK:" followed by the message on
             ' failure, so one of the two branches always runs.
             If RISPOSTA_FUNZ_REST = "OK:" Then
-                ' Example result path: "c:\cmd\job1.cmd" becomes "C:\CMD\JOB1.OK". The path is
-                ' upper-cased first so a lower-case ".cmd" still matches. Windows paths are
-                ' case-insensitive, so the folder is the same. Append is False, so an earlier
-                ' result file is overwritten.
-                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(UCase(sPathFileComandi), ".CMD", ".OK"), False)
+                ' Example result path: "c:/cmd/job1.cmd" becomes "c:/cmd/job1.OK". Only the
+                ' extension is matched without regard to case, so the folder stays as given.
+                ' Append is False, so an earlier result file is overwritten.
+                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".OK", Compare:=CompareMethod.Text), False)
                 ' Indexing by key relies on late binding over the Dictionary(Of String, Object)
                 ' that DeserializeObject returns for a JSON object. An empty response yields a
                 ' status code instead, and this line then throws into the Catch below.
@@ -49,7 +48,7 @@ Module ModuleFE
                 ObjWrite.WriteLine(Convert.ToString(Risposta("Nome")))
                 ObjWrite.Close()
             ElseIf Left(RISPOSTA_FUNZ_REST, 4) = "NOK:" Then
-                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(UCase(sPathFileComandi), ".CMD", ".NOK"), False)
+                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".NOK", Compare:=CompareMethod.Text), False)
                 ' Mid from position 5 drops the "NOK:" prefix. For "NOK:timeout" this writes
                 ' "timeout". The two blank lines keep the file at the same three-line shape as the
                 ' .OK file.
@@ -64,7 +63,7 @@ Module ModuleFE
             Dim ObjWrite As StreamWriter
             ' On an exception the .NOK file holds only the message line, not three lines. If this
             ' write itself fails, the exception leaves the function.
-            ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(UCase(sPathFileComandi), ".CMD", ".NOK"), False)
+            ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".NOK", Compare:=CompareMethod.Text), False)
             ObjWrite.WriteLine(ex.Message)
             ObjWrite.Close()
             InviaFileFattura = False
@@ -86,7 +85,7 @@ Module ModuleFE
             If RISPOSTA_FUNZ_REST = "OK:" Then
                 ' The .OK layout here is four lines, in order: FileName, Content, Base64Content,
                 ' OptInfo.
-                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(UCase(sPathFileComandi), ".CMD", ".OK"), False)
+                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".OK", Compare:=CompareMethod.Text), False)
                 Dim NomeFile as string = Convert.ToString(Risposta("FileName"))
                 ObjWrite.WriteLine(NomeFile)
                 ObjWrite.WriteLine(Convert.ToString(Risposta("Content")))
@@ -95,7 +94,7 @@ Module ModuleFE
                 ObjWrite.Close()
 
             ElseIf Left(RISPOSTA_FUNZ_REST, 4) = "NOK:" Then
-                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(UCase(sPathFileComandi), ".CMD", ".NOK"), False)
+                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".NOK", Compare:=CompareMethod.Text), False)
                 ObjWrite.WriteLine(Mid(RISPOSTA_FUNZ_REST, 5))
                 ObjWrite.WriteLine("")
                 ObjWrite.WriteLine("")
@@ -105,7 +104,7 @@ Module ModuleFE
         Catch ex As Exception
             VisualizzaErrori("receice passive invoice", ex.Message)
             Dim ObjWrite As StreamWriter
-            ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(UCase(sPathFileComandi), ".CMD", ".NOK"), False)
+            ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".NOK", Compare:=CompareMethod.Text), False)
             ObjWrite.WriteLine(ex.Message)
             ObjWrite.Close()
             RiceviFatturePassive = False
@@ -126,7 +125,7 @@ Module ModuleFE
             VisualizzaErrori("Accesso non autorizzato", ex.Message)
             Dim OBJ_FILE As StreamWriter
             ' This failure is logged to a fixed path, not beside the command file.
-            OBJ_FILE = My.Computer.FileSystem.OpenTextFileWriter("c:\bratator\netserver\ftp_server\Problemi.NOK", False)
+            OBJ_FILE = My.Computer.FileSystem.OpenTextFileWriter("c:/bratator/netserver/ftp_server/Problemi.NOK", False)
             OBJ_FILE.WriteLine(ex.Message)
             OBJ_FILE.Close()
             Return 0

@@ -7,7 +7,7 @@ Imports MimeKit
 
 Module ServerMail_Funzioni
 
-    Public connectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & "C:\bratator\netserver\NetServerDb.mdb;"
+    Public connectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & "c:/bratator/netserver/NetServerDb.mdb;"
 
     Public Function LeggiComandiMailServer(ByVal sFileCmd As String) As Boolean
         Dim sNomeFileStat As String
@@ -16,7 +16,7 @@ Module ServerMail_Funzioni
         Dim bConfermaRicezione As Boolean
         Dim i As Integer
         Dim sEstensione As String
-        Dim sFileZip As String = "c:\bratator\netserver\FileComandi.zip"
+        Dim sFileZip As String = "c:/bratator/netserver/FileComandi.zip"
         Dim iFileToSplitSizeInByte As Integer = 1024 * 1024 * 14    ' la mail può contenere al massimo 14MB di allegato
         Dim iNumTotParti As Integer
         Dim sFileZipPart As String
@@ -35,7 +35,7 @@ Module ServerMail_Funzioni
             bConfermaRicezione = IIf(InStr(1, UCase(FileScambio.Comando), "SENDMAIL") > 0, False, True)
             sFileStat = sFileCmd
             For i = Len(sFileCmd) To 1 Step -1
-                If Mid(sFileCmd, i, 1) = "\" Then
+                If Mid(sFileCmd, i, 1) = "\" Or Mid(sFileCmd, i, 1) = "/" Then
                     sFileStat = Mid(sFileCmd, i + 1)
                     Exit For
                 End If
@@ -61,11 +61,11 @@ Module ServerMail_Funzioni
                 End If
                 If FileScambio.Comando = "Ricevi file .ini" Then
                     ' Riempie l'Area da Comprimre con i file Ini aggiornati
-                    File.Copy(FileScambio.CC + "\SetUp.ini", FileScambio.AreaZipToCompress + "\SetUp.ini")
-                    File.Copy(FileScambio.CC + "\StFisc.ini", FileScambio.AreaZipToCompress + "\StFisc.ini")
-                    File.Copy(FileScambio.CC + "\Liste.ini", FileScambio.AreaZipToCompress + "\Liste.ini")
+                    File.Copy(FileScambio.CC + "/SetUp.ini", FileScambio.AreaZipToCompress + "/SetUp.ini")
+                    File.Copy(FileScambio.CC + "/StFisc.ini", FileScambio.AreaZipToCompress + "/StFisc.ini")
+                    File.Copy(FileScambio.CC + "/Liste.ini", FileScambio.AreaZipToCompress + "/Liste.ini")
                 End If
-                ScriviFileComandi(FileScambio.AreaZipToCompress + "\FileComandi.txt")
+                ScriviFileComandi(FileScambio.AreaZipToCompress + "/FileComandi.txt")
                 If File.Exists(sFileZip) Then
                     Kill(sFileZip)
                 End If
@@ -89,7 +89,7 @@ Module ServerMail_Funzioni
 
             ' Risponde alla richiesta ricevuta con esito positivo o negativo 
             sEstensione = IIf(LeggiComandiMailServer = True, ".OK", ".NOK")
-            sNomeFileStat = "C:\BrataTor\NetServer\MailServerRisp\" & Replace(UCase(sFileStat), UCase(".inv"), sEstensione)
+            sNomeFileStat = "c:/bratator/netserver/MailServerRisp/" & Replace(UCase(sFileStat), UCase(".inv"), sEstensione)
             myStreamWriter1 = My.Computer.FileSystem.OpenTextFileWriter(sNomeFileStat, False)
             myStreamWriter1.WriteLine(FileScambio.Comando)
             myStreamWriter1.WriteLine(FileScambio.ProgressivoInvio)
@@ -108,8 +108,8 @@ Module ServerMail_Funzioni
         Try
             Directory.Delete(sAreaAppoggio, True)
             MkDir(sAreaAppoggio)
-            If File.Exists("c:\bratator\netserver\FileComandi.zip") Then
-                Kill("c:\bratator\netserver\FileComandi.zip")
+            If File.Exists("c:/bratator/netserver/FileComandi.zip") Then
+                Kill("c:/bratator/netserver/FileComandi.zip")
             End If
 
             For Each attachment In oMessage.Attachments
@@ -117,9 +117,9 @@ Module ServerMail_Funzioni
                     Dim part = CType(attachment, MimePart)
                     Dim filename As String = Path.GetFileName(part.FileName)
 
-                    Using stream As FileStream = System.IO.File.Create(Path.Combine("c:\bratator\netserver", filename))
+                    Using stream As FileStream = System.IO.File.Create(Path.Combine("c:/bratator/netserver", filename))
                         part.Content.DecodeTo(stream, CancellationToken.None)
-                        sFilePath = "c:\bratator\netserver" & "\" & filename
+                        sFilePath = "c:/bratator/netserver" & "/" & filename
                     End Using
 
                     If InStr(1, UCase(sFilePath), ".PART") > 0 Then

@@ -19,3 +19,25 @@ Module Ambiente
         Next
     End Sub
 End Module
+
+Module Aiuti
+    ' zip con il FileComandi.txt dei campi di FileScambio, come lo spedisce NetServer
+    Public Function CreaZipComandi(ByVal sZip As String) As String
+        Dim sDir = "c:/bratator/prova_zip"
+        If Directory.Exists(sDir) Then Directory.Delete(sDir, True)
+        Directory.CreateDirectory(sDir)
+        ScriviFileComandi(sDir & "/FileComandi.txt")
+        If File.Exists(sZip) Then File.Delete(sZip)
+        Compression.ZipFile.CreateFromDirectory(sDir, sZip)
+        Return sZip
+    End Function
+
+    Public Function Messaggio(ByVal sOggetto As String, ByVal sAllegato As String, Optional ByVal sNomeAllegato As String = Nothing) As MimeKit.MimeMessage
+        Dim oMessaggio As New MimeKit.MimeMessage()
+        oMessaggio.Subject = sOggetto
+        Dim oCorpo As New MimeKit.BodyBuilder()
+        oCorpo.Attachments.Add(If(sNomeAllegato, Path.GetFileName(sAllegato)), File.ReadAllBytes(sAllegato))
+        oMessaggio.Body = oCorpo.ToMessageBody()
+        Return oMessaggio
+    End Function
+End Module
