@@ -49,6 +49,7 @@ Module Comuni_Funzioni
     Public INFO_RAGIONE_SOCIALE As String
     Public INFO_NOME_PC As String
     Public INFO_NUMERO_HARD_DISK As String
+    Public SERVER_FTP As String
 
     Public Sub Main()
         Application.EnableVisualStyles()

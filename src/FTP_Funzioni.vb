@@ -14,7 +14,7 @@ Module FTP_Funzioni
             '--------------------------------------------------------------------                
             'costruisce il file zip da uploadare per ftp
             Dim sRemoteFile As String
-            sRemoteFile = "ftp://ftp.fileserver.example/fileserver/files_server_out/"
+            sRemoteFile = SERVER_FTP
             ' costruisce un nome bak invece di zip
             sRemoteFile = sRemoteFile & Replace(UCase(FileScambio.NomeFileZIP), ".ZIP", ".bak")
             If FileScambio.CreaZIP = "1" Then

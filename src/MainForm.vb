@@ -14,6 +14,7 @@ Public Class MainForm
             INFO_NUMERO_HARD_DISK = My.Settings.NUMERO_HARD_DISK
             sAreaAppoggio = My.Settings.AREA_APPOGGIO
             AREA_LAVORO_PROGRAMMA = My.Settings.AREA_LAVORO_PROGRAMMA
+            SERVER_FTP = My.Settings.SERVER_FTP
 
             ' cartelle di lavoro
             For Each sCartella As String In {"c:/bratator/netserver/ftp_server", "c:/bratator/netserver/MailServer",
@@ -33,6 +34,19 @@ Public Class MainForm
         TimerControllo.Stop()
         Try
             If UPLOAD_IN_CORSO Or DOWNLOAD_IN_CORSO Then Exit Try
+
+            ' comandi FTP e fatture elettroniche
+            For Each sFile As String In Directory.GetFiles("c:/bratator/netserver/ftp_server", "*.cmd")
+                InviaFileFTP(sFile)
+                If File.Exists(sFile) Then File.Delete(sFile)
+                If UPLOAD_IN_CORSO Then Exit Try
+            Next
+
+            ' file di questo cliente nella cartella FTP
+            Dim sFileCliente As String = CheckRemoteFolder(SERVER_FTP, "")
+            If sFileCliente <> "" Then
+                DownLoadFileFTP(SERVER_FTP.TrimEnd("/"c), "c:/bratator/netserver/ftp_server", sFileCliente, True, "")
+            End If
 
         Catch ex As Exception
             VisualizzaErrori("MainForm Timer", ex.Message)

@@ -2,7 +2,7 @@
 # Builds NetServer and its tests and runs them under Mono (through Xvfb when there is no display).
 # Closes with the line "N passed, N failed".
 cd "$(dirname "$0")/.." || exit 1
-dotnet build tests/NetServer.Tests -nologo -v q || exit 1
+dotnet build tests/NetServer.Tests -nologo -v q -clp:ErrorsOnly || exit 1
 PACCHETTI=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 RUNNER="$PACCHETTI/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 if [ -n "$DISPLAY" ]; then AVVIO=""; else AVVIO="xvfb-run -a"; fi

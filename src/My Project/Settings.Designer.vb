@@ -99,6 +99,14 @@ Namespace My
                 Me("CODICE_PROGRESSIVO") = Value
             End Set
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("ftp://ftp.fileserver.example/fileserver/files_server_out/")>
+        Public ReadOnly Property SERVER_FTP() As String
+            Get
+                Return CType(Me("SERVER_FTP"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -2,6 +2,9 @@
 
 ' cartella di lavoro nuova per ogni esecuzione e globali come li imposta MainForm
 Module Ambiente
+    ' cartelle dei server di stubs/avvia_server.sh
+    Public ReadOnly STUBS As String = If(Environment.GetEnvironmentVariable("NETSERVER_STUBS"), "/tmp/netserver-stubs")
+    Public ReadOnly CARTELLA_FTP As String = STUBS & "/ftp/fileserver/files_server_out"
     Private bPronto As Boolean
 
     Public Sub Prepara()
@@ -13,6 +16,12 @@ Module Ambiente
         End If
         sAreaAppoggio = "c:/bratator/netserver/Appoggio"
         AREA_LAVORO_PROGRAMMA = "c:/bratator/netserver"
+        USER_FTP = "netserver"
+        PASSWORD_FTP = "ftp_segreta"
+        SERVER_FTP = "ftp://127.0.0.1:2121/fileserver/files_server_out/"
+        INFO_RAGIONE_SOCIALE = "Ditta"
+        INFO_NOME_PC = "PC01"
+        INFO_NUMERO_HARD_DISK = "HD123"
         For Each sDir In {"c:/bratator/netserver/ftp_server", "c:/bratator/netserver/MailServer",
                           "c:/bratator/netserver/MailServerRisp", sAreaAppoggio, AREA_LAVORO_PROGRAMMA & "/Excel"}
             Directory.CreateDirectory(sDir)
@@ -21,6 +30,15 @@ Module Ambiente
 End Module
 
 Module Aiuti
+    ' le risposte asincrone tornano sul thread della finestra, come nel programma
+    Public Sub AttendiFinoA(ByVal fCondizione As Func(Of Boolean), Optional ByVal iSecondi As Integer = 30)
+        Dim dFine = Now.AddSeconds(iSecondi)
+        Do Until fCondizione() OrElse Now > dFine
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        Loop
+    End Sub
+
     ' zip con il FileComandi.txt dei campi di FileScambio, come lo spedisce NetServer
     Public Function CreaZipComandi(ByVal sZip As String) As String
         Dim sDir = "c:/bratator/prova_zip"
