@@ -50,6 +50,7 @@ Module Comuni_Funzioni
     Public INFO_NOME_PC As String
     Public INFO_NUMERO_HARD_DISK As String
     Public SERVER_FTP As String
+    Public SERVER_REST As String
 
     Public Sub Main()
         Application.EnableVisualStyles()

@@ -15,6 +15,7 @@ Public Class MainForm
             sAreaAppoggio = My.Settings.AREA_APPOGGIO
             AREA_LAVORO_PROGRAMMA = My.Settings.AREA_LAVORO_PROGRAMMA
             SERVER_FTP = My.Settings.SERVER_FTP
+            SERVER_REST = My.Settings.SERVER_REST
 
             ' cartelle di lavoro
             For Each sCartella As String In {"c:/bratator/netserver/ftp_server", "c:/bratator/netserver/MailServer",

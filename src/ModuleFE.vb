@@ -337,8 +337,8 @@ Module ModuleFE
         ' one.
         RISPOSTA_FUNZ_REST = "OK:"
         Try
-            ' The operation name becomes the last path segment of the fixed service address.
-            Dim requestURL As String = $"https://service.deltatech.it/FatturazioneXmlUser.svc/rest/{funcName}"
+            ' The operation name becomes the last path segment of the configured service address.
+            Dim requestURL As String = $"{SERVER_REST}{funcName}"
             Dim request = CType(WebRequest.Create(New Uri(requestURL)), HttpWebRequest)
             request.Method = "POST"
             request.ContentType = "application/json; charset=utf-8"

@@ -15,3 +15,11 @@ if ! (echo > /dev/tcp/127.0.0.1/2121) 2>/dev/null; then
         > "$DATI/log/ftp.log" 2>&1 &
 fi
 aspetta_porta 2121
+
+# REST service of the e-invoices: stubs/RestFE (VB, HttpListener), port 8085.
+if ! (echo > /dev/tcp/127.0.0.1/8085) 2>/dev/null; then
+    dotnet build "$QUI/RestFE" -nologo -v q -clp:ErrorsOnly > "$DATI/log/rest-build.log" 2>&1 || { cat "$DATI/log/rest-build.log"; exit 1; }
+    nohup mono "$QUI/RestFE/bin/Debug/net48/RestFE.exe" http://127.0.0.1:8085/FatturazioneXmlUser.svc/rest/ \
+        netserver@localhost mail_segreta "$DATI/rest" > "$DATI/log/rest.log" 2>&1 &
+fi
+aspetta_porta 8085

@@ -107,6 +107,14 @@ Namespace My
                 Return CType(Me("SERVER_FTP"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("https://service.deltatech.it/FatturazioneXmlUser.svc/rest/")>
+        Public ReadOnly Property SERVER_REST() As String
+            Get
+                Return CType(Me("SERVER_REST"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
