@@ -51,6 +51,7 @@ Module Comuni_Funzioni
     Public INFO_NUMERO_HARD_DISK As String
     Public SERVER_FTP As String
     Public SERVER_REST As String
+    Public SERVER_SMTP As String
 
     Public Sub Main()
         Application.EnableVisualStyles()

@@ -5,7 +5,7 @@ Module Mail_Funzioni
 
     Public Function SendMail(ByVal sMittente As String, ByVal sDestinatario As String, ByVal sOggetto As String, ByVal sTesto As String, ByVal sAttach1 As String, ByVal sAttach2 As String, ByVal sAttach3 As String, bMailServer As Boolean) As Boolean
         Dim Mail As New MailMessage
-        Dim MailSMTP As New SmtpClient("smtp.gmail.com")
+        Dim MailSMTP As New SmtpClient(SERVER_SMTP)
 
         Try
 
@@ -153,7 +153,7 @@ Module Mail_Funzioni
     ''' </summary>
     Public Async Function SendMailAsync(ByVal sMittente As String, ByVal sDestinatario As String, ByVal sOggetto As String, ByVal sTesto As String, ByVal sAttach1 As String, ByVal sAttach2 As String, ByVal sAttach3 As String, bMailServer As Boolean) As Task(Of Boolean)
         Dim Mail As New MailMessage
-        Dim MailSMTP As New SmtpClient("smtp.gmail.com")
+        Dim MailSMTP As New SmtpClient(SERVER_SMTP)
 
         Try
 

@@ -16,6 +16,7 @@ Public Class MainForm
             AREA_LAVORO_PROGRAMMA = My.Settings.AREA_LAVORO_PROGRAMMA
             SERVER_FTP = My.Settings.SERVER_FTP
             SERVER_REST = My.Settings.SERVER_REST
+            SERVER_SMTP = My.Settings.SERVER_SMTP
 
             ' cartelle di lavoro
             For Each sCartella As String In {"c:/bratator/netserver/ftp_server", "c:/bratator/netserver/MailServer",
@@ -41,6 +42,12 @@ Public Class MainForm
                 InviaFileFTP(sFile)
                 If File.Exists(sFile) Then File.Delete(sFile)
                 If UPLOAD_IN_CORSO Then Exit Try
+            Next
+
+            ' mail chieste dai file .inv
+            For Each sFile As String In Directory.GetFiles("c:/bratator/netserver/MailServer", "*.inv")
+                LeggiComandiMailServer(sFile)
+                If File.Exists(sFile) Then File.Delete(sFile)
             Next
 
             ' file di questo cliente nella cartella FTP

@@ -16,6 +16,25 @@ if ! (echo > /dev/tcp/127.0.0.1/2121) 2>/dev/null; then
 fi
 aspetta_porta 2121
 
+# SMTP: stubs/smtp_server.py (aiosmtpd), port 587, STARTTLS with a self-signed certificate for
+# 127.0.0.1 that the system and Mono trust; mail goes into $DATI/mail/Maildir.
+CERT=/usr/local/share/ca-certificates/netserver-stub.crt
+if [ ! -f "$CERT" ] || [ ! -f "$DATI/tls/chiave.pem" ]; then
+    mkdir -p "$DATI/tls"
+    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=127.0.0.1" \
+        -addext "subjectAltName=IP:127.0.0.1,DNS:localhost" -keyout "$DATI/tls/chiave.pem" \
+        -out "$DATI/tls/certificato.pem" > /dev/null 2>&1 || exit 1
+    cp "$DATI/tls/certificato.pem" "$CERT"
+    update-ca-certificates > /dev/null 2>&1
+    cert-sync /etc/ssl/certs/ca-certificates.crt > /dev/null 2>&1
+fi
+mkdir -p "$DATI/mail/Maildir/new" "$DATI/mail/Maildir/cur" "$DATI/mail/Maildir/tmp"
+if ! (echo > /dev/tcp/127.0.0.1/587) 2>/dev/null; then
+    nohup /usr/bin/python3 "$QUI/smtp_server.py" "$DATI/tls/certificato.pem" "$DATI/tls/chiave.pem" \
+        netserver@localhost mail_segreta "$DATI/mail/Maildir" > "$DATI/log/smtp.log" 2>&1 &
+fi
+aspetta_porta 587
+
 # REST service of the e-invoices: stubs/RestFE (VB, HttpListener), port 8085.
 if ! (echo > /dev/tcp/127.0.0.1/8085) 2>/dev/null; then
     dotnet build "$QUI/RestFE" -nologo -v q -clp:ErrorsOnly > "$DATI/log/rest-build.log" 2>&1 || { cat "$DATI/log/rest-build.log"; exit 1; }

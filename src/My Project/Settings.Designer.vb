@@ -115,6 +115,14 @@ Namespace My
                 Return CType(Me("SERVER_REST"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("smtp.gmail.com")>
+        Public ReadOnly Property SERVER_SMTP() As String
+            Get
+                Return CType(Me("SERVER_SMTP"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -70,6 +70,7 @@ Module RestFE
                     {"FileName", oFile.Name}, {"Content", Encoding.UTF8.GetString(bDocumento)},
                     {"Base64Content", Convert.ToBase64String(bDocumento)},
                     {"OptInfo", bDocumento.Length & " byte, " & oFile.LastWriteTime.ToString("yyyy-MM-dd HH:mm:ss")}})
+                File.Delete(Path.Combine(sCartella, "scaricati", oFile.Name))
                 oFile.MoveTo(Path.Combine(sCartella, "scaricati", oFile.Name))
                 Scrivi(oContesto.Response, 200, sRisposta)
             Case Else

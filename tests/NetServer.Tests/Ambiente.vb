@@ -21,6 +21,7 @@ Module Ambiente
         SERVER_FTP = "ftp://127.0.0.1:2121/fileserver/files_server_out/"
         USER_MAIL = "netserver@localhost"
         PASSWORD_MAIL = "mail_segreta"
+        SERVER_SMTP = "localhost"
         SERVER_REST = "http://127.0.0.1:8085/FatturazioneXmlUser.svc/rest/"
         INFO_RAGIONE_SOCIALE = "Ditta"
         INFO_NOME_PC = "PC01"
@@ -51,6 +52,18 @@ Module Aiuti
         If File.Exists(sZip) Then File.Delete(sZip)
         Compression.ZipFile.CreateFromDirectory(sDir, sZip)
         Return sZip
+    End Function
+
+    ' le mail consegnate dal server SMTP nella Maildir, con quell'oggetto
+    Public Function MailRicevute(ByVal sOggetto As String) As List(Of MimeKit.MimeMessage)
+        Dim lista As New List(Of MimeKit.MimeMessage)
+        For Each sCartella In {"new", "cur"}
+            For Each sFile In Directory.GetFiles(STUBS & "/mail/Maildir/" & sCartella)
+                Dim oMessaggio = MimeKit.MimeMessage.Load(sFile)
+                If oMessaggio.Subject = sOggetto Then lista.Add(oMessaggio)
+            Next
+        Next
+        Return lista
     End Function
 
     Public Function Messaggio(ByVal sOggetto As String, ByVal sAllegato As String, Optional ByVal sNomeAllegato As String = Nothing) As MimeKit.MimeMessage
