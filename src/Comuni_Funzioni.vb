@@ -52,10 +52,28 @@ Module Comuni_Funzioni
     Public SERVER_FTP As String
     Public SERVER_REST As String
     Public SERVER_SMTP As String
+    Public SERVER_POP3 As String
+    Public PORTA_POP3 As Integer
 
     Public Sub Main()
         Application.EnableVisualStyles()
         Application.Run(MainForm)
+    End Sub
+
+    ' crea il database dallo schema NetServerDb.sql se manca
+    Public Sub CreaDatabase(ByVal sFileDb As String)
+        If File.Exists(sFileDb) Then Return
+        Dim sSchema = File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(MainForm).Assembly.Location), "NetServerDb.sql"))
+        Using conn As New System.Data.OleDb.OleDbConnection(connectionString)
+            conn.Open()
+            For Each sSql As String In Split(sSchema, ";")
+                If sSql.Trim() <> "" Then
+                    Using cmd As New System.Data.OleDb.OleDbCommand(sSql, conn)
+                        cmd.ExecuteNonQuery()
+                    End Using
+                End If
+            Next
+        End Using
     End Sub
 
     ' una riga con l'ora nella lista della finestra

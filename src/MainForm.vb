@@ -17,12 +17,15 @@ Public Class MainForm
             SERVER_FTP = My.Settings.SERVER_FTP
             SERVER_REST = My.Settings.SERVER_REST
             SERVER_SMTP = My.Settings.SERVER_SMTP
+            SERVER_POP3 = My.Settings.SERVER_POP3
+            PORTA_POP3 = My.Settings.PORTA_POP3
 
             ' cartelle di lavoro
             For Each sCartella As String In {"c:/bratator/netserver/ftp_server", "c:/bratator/netserver/MailServer",
                                              "c:/bratator/netserver/MailServerRisp", sAreaAppoggio, AREA_LAVORO_PROGRAMMA & "/Excel"}
                 Directory.CreateDirectory(sCartella)
             Next
+            CreaDatabase("c:/bratator/netserver/NetServerDb.mdb")
 
             DisplayList("NetServer", "avviato")
             TimerControllo.Start()
@@ -56,10 +59,40 @@ Public Class MainForm
                 DownLoadFileFTP(SERVER_FTP.TrimEnd("/"c), "c:/bratator/netserver/ftp_server", sFileCliente, True, "")
             End If
 
+            RiceviPosta()
+
         Catch ex As Exception
             VisualizzaErrori("MainForm Timer", ex.Message)
         Finally
             TimerControllo.Start()
+        End Try
+    End Sub
+
+    ' la posta di USER_MAIL per oggetto; i messaggi trattati si cancellano
+    Public Sub RiceviPosta()
+        Try
+            Dim sCliente As String = INFO_RAGIONE_SOCIALE & "_" & INFO_NOME_PC & "_" & INFO_NUMERO_HARD_DISK
+            Using oPop As New MailKit.Net.Pop3.Pop3Client()
+                oPop.Connect(SERVER_POP3, PORTA_POP3, MailKit.Security.SecureSocketOptions.Auto)
+                oPop.Authenticate(USER_MAIL, PASSWORD_MAIL)
+                For i As Integer = 0 To oPop.Count - 1
+                    Dim oMessaggio = oPop.GetMessage(i)
+                    If oMessaggio.Subject = "CREA GRUPPO" Then
+                        CREA_GRUPPO(oMessaggio)
+                    ElseIf oMessaggio.Subject = "ELIMINA UTENTE GRUPPO" Then
+                        ELIMINA_UTENTE_GRUPPO(oMessaggio)
+                    ElseIf Split(oMessaggio.Subject, ":Part")(0) = sCliente Then
+                        DisplayList("Posta per", sCliente)
+                        ScaricaAllegati(oMessaggio)
+                    Else
+                        Continue For
+                    End If
+                    oPop.DeleteMessage(i)
+                Next
+                oPop.Disconnect(True)
+            End Using
+        Catch ex As Exception
+            VisualizzaErrori("MainForm RiceviPosta", ex.Message)
         End Try
     End Sub
 

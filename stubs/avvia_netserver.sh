@@ -16,5 +16,7 @@ imposta SERVER_FTP ftp://127.0.0.1:2121/fileserver/files_server_out/
 imposta USER_MAIL netserver@localhost
 imposta PASSWORD_MAIL mail_segreta
 imposta SERVER_SMTP localhost
+imposta SERVER_POP3 127.0.0.1
+imposta PORTA_POP3 1110
 imposta SERVER_REST http://127.0.0.1:8085/FatturazioneXmlUser.svc/rest/
 if [ -n "$DISPLAY" ]; then exec mono NetServer.exe; else exec xvfb-run -a -s "-screen 0 1024x768x24" mono NetServer.exe; fi

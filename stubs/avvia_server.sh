@@ -29,11 +29,51 @@ if [ ! -f "$CERT" ] || [ ! -f "$DATI/tls/chiave.pem" ]; then
     cert-sync /etc/ssl/certs/ca-certificates.crt > /dev/null 2>&1
 fi
 mkdir -p "$DATI/mail/Maildir/new" "$DATI/mail/Maildir/cur" "$DATI/mail/Maildir/tmp"
+chmod 777 "$DATI/mail" "$DATI/mail/Maildir" "$DATI/mail/Maildir/new" "$DATI/mail/Maildir/cur" "$DATI/mail/Maildir/tmp"
 if ! (echo > /dev/tcp/127.0.0.1/587) 2>/dev/null; then
     nohup /usr/bin/python3 "$QUI/smtp_server.py" "$DATI/tls/certificato.pem" "$DATI/tls/chiave.pem" \
         netserver@localhost mail_segreta "$DATI/mail/Maildir" > "$DATI/log/smtp.log" 2>&1 &
 fi
 aspetta_porta 587
+
+# POP3: Debian's dovecot-pop3d, port 1110, the same user, reading the Maildir above as nobody.
+if ! (echo > /dev/tcp/127.0.0.1/1110) 2>/dev/null; then
+    mkdir -p "$DATI/dovecot/run"
+    echo "netserver@localhost:{PLAIN}mail_segreta" > "$DATI/dovecot/utenti"
+    cat > "$DATI/dovecot/dovecot.conf" <<FINE
+protocols = pop3
+listen = 127.0.0.1
+base_dir = $DATI/dovecot/run
+state_dir = $DATI/dovecot/run
+log_path = $DATI/log/dovecot.log
+ssl = no
+disable_plaintext_auth = no
+auth_mechanisms = plain login
+mail_location = maildir:$DATI/mail/Maildir
+pop3_uidl_format = %08Xu%08Xv
+passdb {
+  driver = passwd-file
+  args = scheme=PLAIN username_format=%u $DATI/dovecot/utenti
+}
+userdb {
+  driver = static
+  args = uid=nobody gid=nogroup home=$DATI/mail
+}
+service pop3-login {
+  inet_listener pop3 {
+    address = 127.0.0.1
+    port = 1110
+  }
+}
+service imap-login {
+  inet_listener imap {
+    port = 0
+  }
+}
+FINE
+    dovecot -c "$DATI/dovecot/dovecot.conf" || exit 1
+fi
+aspetta_porta 1110
 
 # REST service of the e-invoices: stubs/RestFE (VB, HttpListener), port 8085.
 if ! (echo > /dev/tcp/127.0.0.1/8085) 2>/dev/null; then

@@ -123,6 +123,22 @@ Namespace My
                 Return CType(Me("SERVER_SMTP"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("pop.gmail.com")>
+        Public ReadOnly Property SERVER_POP3() As String
+            Get
+                Return CType(Me("SERVER_POP3"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("995")>
+        Public ReadOnly Property PORTA_POP3() As Integer
+            Get
+                Return CType(Me("PORTA_POP3"), Integer)
+            End Get
+        End Property
     End Class
 End Namespace
 

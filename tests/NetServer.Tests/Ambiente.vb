@@ -12,6 +12,9 @@ Module Ambiente
             Dim sCartella = Path.Combine(Path.GetTempPath(), "netserver-test-" & Process.GetCurrentProcess().Id)
             Directory.CreateDirectory(sCartella)
             Environment.CurrentDirectory = sCartella
+            For Each sFile In Directory.GetFiles(STUBS & "/mail/Maildir/new").Concat(Directory.GetFiles(STUBS & "/mail/Maildir/cur"))
+                File.Delete(sFile)
+            Next
             bPronto = True
         End If
         sAreaAppoggio = "c:/bratator/netserver/Appoggio"
@@ -22,6 +25,8 @@ Module Ambiente
         USER_MAIL = "netserver@localhost"
         PASSWORD_MAIL = "mail_segreta"
         SERVER_SMTP = "localhost"
+        SERVER_POP3 = "127.0.0.1"
+        PORTA_POP3 = 1110
         SERVER_REST = "http://127.0.0.1:8085/FatturazioneXmlUser.svc/rest/"
         INFO_RAGIONE_SOCIALE = "Ditta"
         INFO_NOME_PC = "PC01"
@@ -30,6 +35,7 @@ Module Ambiente
                           "c:/bratator/netserver/MailServerRisp", sAreaAppoggio, AREA_LAVORO_PROGRAMMA & "/Excel"}
             Directory.CreateDirectory(sDir)
         Next
+        CreaDatabase("c:/bratator/netserver/NetServerDb.mdb")
     End Sub
 End Module
 
@@ -64,6 +70,19 @@ Module Aiuti
             Next
         Next
         Return lista
+    End Function
+
+    Public Function ContaRighe(ByVal sSql As String, ParamArray valori() As Object) As Long
+        Using conn As New System.Data.OleDb.OleDbConnection(connectionString)
+            conn.Open()
+            Dim cmd As New System.Data.OleDb.OleDbCommand(sSql, conn)
+            For Each v In valori
+                cmd.Parameters.AddWithValue("", v)
+            Next
+            Dim reader = cmd.ExecuteReader()
+            reader.Read()
+            Return reader("N")
+        End Using
     End Function
 
     Public Function Messaggio(ByVal sOggetto As String, ByVal sAllegato As String, Optional ByVal sNomeAllegato As String = Nothing) As MimeKit.MimeMessage
