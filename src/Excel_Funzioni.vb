@@ -386,7 +386,7 @@ Module Excel_Funzioni
                     If sFormatCampo <> "0" Then
                         sNomeCol = NumeroColonnaToLettera(k + 1)
 
-                        excelRange = excelWorksheet.Range(sNomeCol & iValoreSplit + 1, sNomeCol & lNumCorpo + 2)
+                        excelRange = excelWorksheet.Range(sNomeCol & iValoreSplit + 1, sNomeCol & lNumCorpo + 3 - iValoreSplit)
 
                         ' Tipo formato Colonna --> Vedere nella stringa tracciato, le colonne val: - Allineamento nel corpo, a sx 
 
@@ -494,18 +494,18 @@ Module Excel_Funzioni
 
                 ' Release object references.
                 If Not Range Is Nothing Then
-                    Runtime.InteropServices.Marshal.ReleaseComObject(Range)
+                    RilasciaCom(Range)
                     Range = Nothing
                 End If
 
                 If excelRange Is Nothing = False Then
-                    Runtime.InteropServices.Marshal.ReleaseComObject(excelRange)
+                    RilasciaCom(excelRange)
                     excelRange = Nothing
                 End If
 
-                Runtime.InteropServices.Marshal.ReleaseComObject(excelWorksheet)
-                Runtime.InteropServices.Marshal.ReleaseComObject(excelWorkbook)
-                Runtime.InteropServices.Marshal.ReleaseComObject(excelApp)
+                RilasciaCom(excelWorksheet)
+                RilasciaCom(excelWorkbook)
+                RilasciaCom(excelApp)
 
                 excelRange = Nothing
                 excelWorksheet = Nothing
@@ -647,20 +647,20 @@ Module Excel_Funzioni
             End If
 
             If objExcelRange Is Nothing = False Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(objExcelRange)
+                RilasciaCom(objExcelRange)
             End If
 
             If objExcelWorkSheet Is Nothing = False Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(objExcelWorkSheet)
+                RilasciaCom(objExcelWorkSheet)
             End If
 
             If objExcelWorkBook Is Nothing = False Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(objExcelWorkBook)
+                RilasciaCom(objExcelWorkBook)
             End If
 
             If objExcelApp Is Nothing = False Then
                 objExcelApp.Quit()
-                Runtime.InteropServices.Marshal.ReleaseComObject(objExcelApp)
+                RilasciaCom(objExcelApp)
             End If
 
             ' Collecting lets the remaining runtime callable wrappers release Excel so its process

@@ -53,6 +53,16 @@ Public Class MainForm
                 If File.Exists(sFile) Then File.Delete(sFile)
             Next
 
+            ' testo in Excel e Excel in testo
+            If File.Exists("c:/bratator/netserver/FileTxtExcel.txt") Then
+                LeggiTxtScriviExcel("c:/bratator/netserver/FileTxtExcel.txt")
+                File.Delete("c:/bratator/netserver/FileTxtExcel.txt")
+            End If
+            If File.Exists("c:/bratator/netserver/FileCmdExcel.txt") Then
+                LeggiFileExcel("c:/bratator/netserver/FileCmdExcel.txt")
+                File.Delete("c:/bratator/netserver/FileCmdExcel.txt")
+            End If
+
             ' file di questo cliente nella cartella FTP
             Dim sFileCliente As String = CheckRemoteFolder(SERVER_FTP, "")
             If sFileCliente <> "" Then
