@@ -11,7 +11,7 @@ certificato, chiave, utente, password, maildir = sys.argv[1:6]
 
 def autentica(server, session, envelope, mechanism, auth_data):
     ok = auth_data.login.decode() == utente and auth_data.password.decode() == password
-    return AuthResult(success=ok)
+    return AuthResult(success=ok, handled=False)  # not handled: the server answers 535 itself
 
 contesto = ssl.create_default_context(ssl.Purpose.CLIENT_AUTH)
 contesto.load_cert_chain(certificato, chiave)
