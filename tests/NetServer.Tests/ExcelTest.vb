@@ -42,6 +42,14 @@ Public Class ExcelTest
     End Sub
 
     <Fact>
+    Public Sub ColonneNonNumericoNonCreaIlFile()
+        File.WriteAllLines("c:/bratator/netserver/FileTxtExcel.txt", {"Colonne:tre", "***Fine***"})
+        Dim iFile = Directory.GetFiles(AREA_LAVORO_PROGRAMMA & "/Excel").Length
+        Assert.False(LeggiTxtScriviExcel("c:/bratator/netserver/FileTxtExcel.txt"))
+        Assert.Equal(iFile, Directory.GetFiles(AREA_LAVORO_PROGRAMMA & "/Excel").Length)
+    End Sub
+
+    <Fact>
     Public Sub OverWriteScriveNelFoglioDellaMatriceSottoLaRiga1()
         ' la matrice, fatta con Excel: foglio Sheet1
         Dim oExcel = CreateObject("Excel.Application")

@@ -27,6 +27,13 @@ Public Class FatturaTest
     End Sub
 
     <Fact>
+    Public Sub InviaFileFatturaSenzaXmlScriveNOKColMessaggio()
+        Dim sCmd = "c:/bratator/netserver/ftp_server/fe3.CMD"
+        Assert.False(InviaFileFattura("manca.xml", "c:/bratator/fatture", sCmd))
+        Assert.Contains("manca.xml", File.ReadAllText("c:/bratator/netserver/ftp_server/fe3.NOK"))
+    End Sub
+
+    <Fact>
     Public Sub InvioFEConPasswordErrataScriveNOK()
         PASSWORD_MAIL = "sbagliata"
         Dim sRisultato = Esegui("fe2", "InvioFE")

@@ -40,11 +40,14 @@ Public Class GruppiTest
     Public Sub RiceviPostaEsegueCreaGruppoDallaCasella()
         MessaggioGruppo("CREA GRUPPO", "Centro2")
         Assert.True(SendMail("Centro2", "", "CREA GRUPPO", "", "c:/bratator/gruppo.zip", "", "", True))
+        Assert.True(SendMail("Altro", "", "Altro " & sDitta, "", "", "", "", True))
 
         NetServer.My.MyProject.Forms.MainForm.RiceviPosta()
 
         Assert.Equal(1, ContaRighe(CONTA_GRUPPO, "Gruppo_" & sDitta, "Centro2"))
         Assert.NotEmpty(MailRicevute(sDitta & "_PC9_HD9"))
         Assert.Empty(MailRicevute("CREA GRUPPO"))
+        ' un oggetto che non riguarda NetServer resta nella casella
+        Assert.Single(MailRicevute("Altro " & sDitta))
     End Sub
 End Class

@@ -51,6 +51,14 @@ Public Class MailTest
     End Sub
 
     <Fact>
+    Public Sub ComandoSendMailVaAlDestinatarioNonAllaCasella()
+        Assert.True(LeggiComandiMailServer(FileInv("mail4", "", "", "SENDMAIL")))
+        Dim oMail = Assert.Single(MailRicevute("Prova " & sProva))
+        Assert.Equal("centro@localhost", oMail.To.Mailboxes.Single().Address)
+        Assert.Equal("netserver@localhost", oMail.From.Mailboxes.Single().Address)
+    End Sub
+
+    <Fact>
     Public Sub SendMailAsyncConsegnaLaMail()
         Dim tInvio = SendMailAsync("Centro", "", "Async " & sProva, "Testo", "", "", "", True)
         AttendiFinoA(Function() tInvio.IsCompleted)
