@@ -1,8 +1,9 @@
 #!/bin/bash
-# Builds NetServer and its tests and runs them under Mono (through Xvfb when there is no display).
-# Closes with the line "N passed, N failed".
+# Starts the stand-in servers, builds NetServer and its tests and runs them under Mono (through Xvfb
+# when there is no display). Closes with the line "N passed, N failed".
 cd "$(dirname "$0")/.." || exit 1
 rm -f /tmp/netserver-test.esito
+bash stubs/avvia_server.sh || { echo "0 passed, 1 failed" | tee /tmp/netserver-test.esito; exit 1; }
 dotnet build tests/NetServer.Tests -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed" | tee /tmp/netserver-test.esito; exit 1; }
 PACCHETTI=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 RUNNER="$PACCHETTI/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
