@@ -62,18 +62,22 @@ Module Comuni_Funzioni
 
     ' crea il database dallo schema NetServerDb.sql se manca
     Public Sub CreaDatabase(ByVal sFileDb As String)
-        If File.Exists(sFileDb) Then Return
-        Dim sSchema = File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(MainForm).Assembly.Location), "NetServerDb.sql"))
-        Using conn As New System.Data.OleDb.OleDbConnection(connectionString)
-            conn.Open()
-            For Each sSql As String In Split(sSchema, ";")
-                If sSql.Trim() <> "" Then
-                    Using cmd As New System.Data.OleDb.OleDbCommand(sSql, conn)
-                        cmd.ExecuteNonQuery()
-                    End Using
-                End If
-            Next
-        End Using
+        Try
+            If File.Exists(sFileDb) Then Return
+            Dim sSchema = File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(MainForm).Assembly.Location), "NetServerDb.sql"))
+            Using conn As New System.Data.OleDb.OleDbConnection(connectionString)
+                conn.Open()
+                For Each sSql As String In Split(sSchema, ";")
+                    If sSql.Trim() <> "" Then
+                        Using cmd As New System.Data.OleDb.OleDbCommand(sSql, conn)
+                            cmd.ExecuteNonQuery()
+                        End Using
+                    End If
+                Next
+            End Using
+        Catch ex As Exception
+            VisualizzaErrori("CreaDatabase", ex.Message)
+        End Try
     End Sub
 
     ' una riga con l'ora nella lista della finestra
