@@ -60,6 +60,19 @@ Module Comuni_Funzioni
         Application.Run(MainForm)
     End Sub
 
+    ' cartelle di lavoro e database, se mancano
+    Public Sub CreaAreaDiLavoro()
+        Try
+            For Each sCartella As String In {"c:/bratator/netserver/ftp_server", "c:/bratator/netserver/MailServer",
+                                             "c:/bratator/netserver/MailServerRisp", sAreaAppoggio, AREA_LAVORO_PROGRAMMA & "/Excel"}
+                Directory.CreateDirectory(sCartella)
+            Next
+            CreaDatabase("c:/bratator/netserver/NetServerDb.mdb")
+        Catch ex As Exception
+            VisualizzaErrori("CreaAreaDiLavoro", ex.Message)
+        End Try
+    End Sub
+
     ' crea il database dallo schema NetServerDb.sql se manca
     Public Sub CreaDatabase(ByVal sFileDb As String)
         Try

@@ -20,12 +20,7 @@ Public Class MainForm
             SERVER_POP3 = My.Settings.SERVER_POP3
             PORTA_POP3 = My.Settings.PORTA_POP3
 
-            ' cartelle di lavoro
-            For Each sCartella As String In {"c:/bratator/netserver/ftp_server", "c:/bratator/netserver/MailServer",
-                                             "c:/bratator/netserver/MailServerRisp", sAreaAppoggio, AREA_LAVORO_PROGRAMMA & "/Excel"}
-                Directory.CreateDirectory(sCartella)
-            Next
-            CreaDatabase("c:/bratator/netserver/NetServerDb.mdb")
+            CreaAreaDiLavoro()
 
             DisplayList("NetServer", "avviato")
             TimerControllo.Start()

@@ -31,11 +31,7 @@ Module Ambiente
         INFO_RAGIONE_SOCIALE = "Ditta"
         INFO_NOME_PC = "PC01"
         INFO_NUMERO_HARD_DISK = "HD123"
-        For Each sDir In {"c:/bratator/netserver/ftp_server", "c:/bratator/netserver/MailServer",
-                          "c:/bratator/netserver/MailServerRisp", sAreaAppoggio, AREA_LAVORO_PROGRAMMA & "/Excel"}
-            Directory.CreateDirectory(sDir)
-        Next
-        CreaDatabase("c:/bratator/netserver/NetServerDb.mdb")
+        CreaAreaDiLavoro()
     End Sub
 End Module
 
