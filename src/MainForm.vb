@@ -81,14 +81,15 @@ Public Class MainForm
                 oPop.Connect(SERVER_POP3, PORTA_POP3, MailKit.Security.SecureSocketOptions.Auto)
                 oPop.Authenticate(USER_MAIL, PASSWORD_MAIL)
                 For i As Integer = 0 To oPop.Count - 1
-                    Dim oMessaggio = oPop.GetMessage(i)
-                    If oMessaggio.Subject = "CREA GRUPPO" Then
-                        CREA_GRUPPO(oMessaggio)
-                    ElseIf oMessaggio.Subject = "ELIMINA UTENTE GRUPPO" Then
-                        ELIMINA_UTENTE_GRUPPO(oMessaggio)
-                    ElseIf Split(oMessaggio.Subject, ":Part")(0) = sCliente Then
+                    ' solo le intestazioni: il messaggio intero si scarica se è da trattare
+                    Dim sOggetto As String = oPop.GetMessageHeaders(i)(MimeKit.HeaderId.Subject)
+                    If sOggetto = "CREA GRUPPO" Then
+                        CREA_GRUPPO(oPop.GetMessage(i))
+                    ElseIf sOggetto = "ELIMINA UTENTE GRUPPO" Then
+                        ELIMINA_UTENTE_GRUPPO(oPop.GetMessage(i))
+                    ElseIf Split(sOggetto, ":Part")(0) = sCliente Then
                         DisplayList("Posta per", sCliente)
-                        ScaricaAllegati(oMessaggio)
+                        ScaricaAllegati(oPop.GetMessage(i))
                     Else
                         Continue For
                     End If
