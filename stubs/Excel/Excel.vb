@@ -162,9 +162,14 @@ Public Class Range
         End Get
     End Property
 
+    ' le colonne intere dell'intervallo
+    Private Function Colonne() As IXLColumns
+        Return Intervallo.Worksheet.Columns(Intervallo.FirstColumn().ColumnNumber(), Intervallo.LastColumn().ColumnNumber())
+    End Function
+
     Public WriteOnly Property ColumnWidth As Double
         Set(ByVal value As Double)
-            Intervallo.Worksheet.Columns(Intervallo.FirstColumn().ColumnNumber(), Intervallo.LastColumn().ColumnNumber()).Width = value
+            Colonne().Width = value
         End Set
     End Property
 
@@ -200,6 +205,6 @@ Public Class Range
     End Property
 
     Public Sub AutoFit()
-        Intervallo.Worksheet.Columns(Intervallo.FirstColumn().ColumnNumber(), Intervallo.LastColumn().ColumnNumber()).AdjustToContents()
+        Colonne().AdjustToContents()
     End Sub
 End Class
