@@ -9,7 +9,9 @@ Public Class MainFormTest
         For Each sCmd In Directory.GetFiles("c:/bratator/netserver/ftp_server", "*.cmd")
             File.Delete(sCmd)
         Next
-        FileScambio = New ClsFileScambio With {.Comando = "Invio", .ProgressivoInvio = "9", .Oggetto = "Timer " & Guid.NewGuid().ToString("N"),
+        ' il timer riscrive FileScambio con altri comandi: l'oggetto si tiene a parte
+        Dim sOggetto = "Timer " & Guid.NewGuid().ToString("N")
+        FileScambio = New ClsFileScambio With {.Comando = "Invio", .ProgressivoInvio = "9", .Oggetto = sOggetto,
             .Testo = "Testo", .Allegato1 = "", .Allegato2 = "", .Allegato3 = "", .AreaZipToCompress = ""}
         ScriviFileComandi("c:/bratator/netserver/MailServer/tick.inv")
         Dim oForm = NetServer.My.MyProject.Forms.MainForm
@@ -19,6 +21,6 @@ Public Class MainFormTest
 
         Assert.False(File.Exists("c:/bratator/netserver/MailServer/tick.inv"))
         Assert.Equal({"Invio", "9"}, File.ReadAllLines("c:/bratator/netserver/MailServerRisp/TICK.OK"))
-        Assert.Single(MailRicevute(FileScambio.Oggetto))
+        Assert.Single(MailRicevute(sOggetto))
     End Sub
 End Class
