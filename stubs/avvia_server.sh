@@ -4,6 +4,7 @@
 DATI=${NETSERVER_STUBS:-/tmp/netserver-stubs}
 QUI="$(cd "$(dirname "$0")" && pwd)"
 mkdir -p "$DATI/ftp/fileserver/files_server_out" "$DATI/log"
+cd "$DATI" || exit 1   # the servers keep this as their working folder, not the checkout
 
 aspetta_porta() {
     for _ in $(seq 1 50); do (echo > /dev/tcp/127.0.0.1/$1) 2>/dev/null && return 0; sleep 0.2; done
@@ -12,7 +13,7 @@ aspetta_porta() {
 
 if ! (echo > /dev/tcp/127.0.0.1/2121) 2>/dev/null; then
     nohup /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -w -d "$DATI/ftp" -u netserver -P ftp_segreta \
-        > "$DATI/log/ftp.log" 2>&1 &
+        < /dev/null > "$DATI/log/ftp.log" 2>&1 &
 fi
 aspetta_porta 2121
 
@@ -32,7 +33,7 @@ mkdir -p "$DATI/mail/Maildir/new" "$DATI/mail/Maildir/cur" "$DATI/mail/Maildir/t
 chmod 777 "$DATI/mail" "$DATI/mail/Maildir" "$DATI/mail/Maildir/new" "$DATI/mail/Maildir/cur" "$DATI/mail/Maildir/tmp"
 if ! (echo > /dev/tcp/127.0.0.1/587) 2>/dev/null; then
     nohup /usr/bin/python3 "$QUI/smtp_server.py" "$DATI/tls/certificato.pem" "$DATI/tls/chiave.pem" \
-        netserver@localhost mail_segreta "$DATI/mail/Maildir" > "$DATI/log/smtp.log" 2>&1 &
+        netserver@localhost mail_segreta "$DATI/mail/Maildir" < /dev/null > "$DATI/log/smtp.log" 2>&1 &
 fi
 aspetta_porta 587
 
@@ -71,7 +72,7 @@ service imap-login {
   }
 }
 FINE
-    dovecot -c "$DATI/dovecot/dovecot.conf" || exit 1
+    dovecot -c "$DATI/dovecot/dovecot.conf" < /dev/null > "$DATI/log/dovecot-avvio.log" 2>&1 || exit 1
 fi
 aspetta_porta 1110
 
@@ -79,6 +80,6 @@ aspetta_porta 1110
 if ! (echo > /dev/tcp/127.0.0.1/8085) 2>/dev/null; then
     dotnet build "$QUI/RestFE" -nologo -v q -clp:ErrorsOnly > "$DATI/log/rest-build.log" 2>&1 || { cat "$DATI/log/rest-build.log"; exit 1; }
     nohup mono "$QUI/RestFE/bin/Debug/net48/RestFE.exe" http://127.0.0.1:8085/FatturazioneXmlUser.svc/rest/ \
-        netserver@localhost mail_segreta "$DATI/rest" > "$DATI/log/rest.log" 2>&1 &
+        netserver@localhost mail_segreta "$DATI/rest" < /dev/null > "$DATI/log/rest.log" 2>&1 &
 fi
 aspetta_porta 8085
