@@ -64,8 +64,11 @@ Module Mail_Funzioni
             VisualizzaErrori("MailFunz  " & "SendMail", ex.Message)
             Return 0
         Finally
-            ' Disposing the message also releases the attachment files.
+            ' Disposing the attachments releases their files; under Mono disposing the message
+            ' alone leaves them open until the garbage collector runs.
+            If Mail IsNot Nothing Then Mail.Attachments.Dispose()
             If Mail IsNot Nothing Then Mail.Dispose()
+            MailSMTP.Dispose()
         End Try
     End Function
 
@@ -192,7 +195,9 @@ Module Mail_Funzioni
             VisualizzaErrori("MailFunz  " & "SendMail", ex.Message)
             Return 0
         Finally
+            If Mail IsNot Nothing Then Mail.Attachments.Dispose()
             If Mail IsNot Nothing Then Mail.Dispose()
+            MailSMTP.Dispose()
         End Try
     End Function
 

@@ -125,7 +125,8 @@ Module ServerMail_Funzioni
                     If InStr(1, UCase(sFilePath), ".PART") > 0 Then
                         iNumeroParte = 0
                         iNumeroTotaleParti = 0
-                        lProgressivoInvio = 0
+                        ' il testo della mail finisce con ":" e il progressivo dell'invio
+                        lProgressivoInvio = Val(Mid(oMessage.TextBody, InStrRev(oMessage.TextBody, ":") + 1))
                         Using cn As New System.Data.OleDb.OleDbConnection(connectionString)
                             iRisposta = InStr(1, UCase(oMessage.Subject), ":PART")
                             If iRisposta > 0 Then

@@ -39,6 +39,10 @@ Public Class MailTest
         For i = 1 To 2
             Dim oMail = Assert.Single(MailRicevute("Prova " & sProva & ":Part" & i & "\2"))
             Assert.Equal("FileComandi.zip.Part" & i, Assert.Single(oMail.Attachments).ContentDisposition.FileName)
+            ' chi la riceve registra la parte col progressivo dell'invio
+            ScaricaAllegati(oMail)
+            Assert.Equal(1, ContaRighe("SELECT COUNT(*) AS N FROM FilePart WHERE FilePathPart=? AND NumeroParte=? AND ProgressivoInvio=42",
+                                       "c:/bratator/netserver/FileComandi.zip.Part" & i, i))
         Next
     End Sub
 
