@@ -39,6 +39,7 @@ Module Excel_Funzioni
         Dim objExcelVBA As Object
         Dim objExcelWorkbook As Object
         Dim objExcelWorksheet As Object
+        Dim bExcelAperto As Boolean
 
         ' There are 400001 rows by 181 columns, allocated once and reused for every sheet. A
         ' record or header wider than 181 fields raises an error.
@@ -174,24 +175,27 @@ Module Excel_Funzioni
 
                     ShowInfo("Scrivo primo foglio excel", 0, 0)
 
-                    'Scrivo primo foglio excel
-                    RegistraFoglioExcel(arrDati0, sSheetNoTotali, bManageWorkBook, k, iNumeroColonne, NumRecExcel, sTracciato,
-                             True, False, True, sFileToWorkbook)
+                    'Scrivo primo foglio excel; fuori dal workbook gestito ogni foglio ha il suo Excel
+                    If Not RegistraFoglioExcel(arrDati0, sSheetNoTotali, bManageWorkBook, k, iNumeroColonne, NumRecExcel, sTracciato,
+                             True, Not bInit, True, sFileToWorkbook) Then LeggiTxtScriviExcel = False
+                    bExcelAperto = True
                     ' The array is cleared so rows of the previous sheet cannot show through when
                     ' a shorter sheet follows.
                     AzzeraMatrice(arrDati0)
                     k = 0
+                    NumRecExcel = 0
 
                     bSheetOk = True
                 ElseIf InStr(sRiga, "InizioTerzoFoglio:") > 0 Then
 
                     ShowInfo("Scrivo secondo foglio excel", 0, 0)
 
-                    RegistraFoglioExcel(arrDati0, sSheetNoTotali, bManageWorkBook, k, iNumeroColonne, NumRecExcel, sTracciato,
-                             False, False, True, sFileToWorkbook)
+                    If Not RegistraFoglioExcel(arrDati0, sSheetNoTotali, bManageWorkBook, k, iNumeroColonne, NumRecExcel, sTracciato,
+                             Not bInit, Not bInit, True, sFileToWorkbook) Then LeggiTxtScriviExcel = False
 
                     AzzeraMatrice(arrDati0)
                     k = 0
+                    NumRecExcel = 0
                     bSheetOk = True
 
                 ElseIf InStr(sRiga, "***Fine***") > 0 Then
@@ -238,15 +242,15 @@ Module Excel_Funzioni
             'Scrivo excel se l utente non richiede apertura file
             ShowInfo("Scrivo foglio excel", 0, 0)
             If bInit = True Then
-                ' This closes the session started at InizioSecondoFoglio and writes into the fixed
-                ' workbook.
-                RegistraFoglioExcel(arrDati0, sSheetNoTotali, bManageWorkBook, k, iNumeroColonne, NumRecExcel, sTracciato,
-                                 False, True, True, sFileToWorkbook)
+                ' This closes the session started at InizioSecondoFoglio, or opens one when the file
+                ' has a single sheet, and writes into the fixed workbook.
+                If Not RegistraFoglioExcel(arrDati0, sSheetNoTotali, bManageWorkBook, k, iNumeroColonne, NumRecExcel, sTracciato,
+                                 Not bExcelAperto, True, True, sFileToWorkbook) Then LeggiTxtScriviExcel = False
             Else
                 ' A new Excel instance, a new workbook and a full release are all handled in one
                 ' call.
-                RegistraFoglioExcel(arrDati0, "Sheet 1", True, k, iNumeroColonne, NumRecExcel, sTracciato,
-                                True, True, False, "")
+                If Not RegistraFoglioExcel(arrDati0, "Sheet 1", True, k, iNumeroColonne, NumRecExcel, sTracciato,
+                                True, True, False, "") Then LeggiTxtScriviExcel = False
             End If
 
         Catch ex As Exception
@@ -572,6 +576,8 @@ Module Excel_Funzioni
 
         Try
             LeggiFileExcel = False
+            ' nessun dato di un'esecuzione precedente nella risposta
+            My.Computer.FileSystem.WriteAllText("c:/bratator/netserver/FileRipExcel.xxx", "", False)
 
             objFileInput = My.Computer.FileSystem.OpenTextFileReader(sCmdFileExcel)
 
@@ -596,7 +602,7 @@ Module Excel_Funzioni
             riga = iPosIniz
             ' Counting stops at the first empty cell in column A. If the second command line was
             ' not numeric, iPosIniz stays 0 and Cells(0, 1) raises an error.
-            Do While objExcelWorkSheet.Cells(riga, 1).Value2 <> Nothing
+            Do While objExcelWorkSheet.Cells(riga, 1).Value2 IsNot Nothing
                 nr = nr + 1
                 riga = riga + 1
             Loop
