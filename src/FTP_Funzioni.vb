@@ -160,7 +160,10 @@ Module FTP_Funzioni
                 DeleteRemoteFile(MainForm.TxtRemotePath.Text, sNomeFileZip)
             End If
             ' rename per farlo diventare attivo  
-            RenameRemoteFile(MainForm.TxtRemotePath.Text, sNomeFileBak, sNomeFileZip)
+            If RenameRemoteFile(MainForm.TxtRemotePath.Text, sNomeFileBak, sNomeFileZip) = False Then
+                UPLOAD_IN_CORSO = False
+                Exit Sub
+            End If
 
             Call DisplayList("End UpLoad:" & MainForm.TxtRemotePath.Text & "/" & MainForm.TxtNomeFile.Text, Response)
             Kill(MainForm.TxtLocalPath.Text)
@@ -231,7 +234,7 @@ Module FTP_Funzioni
             Pausa(1)
             If riga <> "" Then
                 Call DisplayList("Fine download", "file ok")
-                Call FineDownLoad(riga)
+                DownLoadFileFTP = FineDownLoad(riga)
             Else
                 Call DisplayList("Err. download", "file vuoto")
                 DownLoadFileFTP = False
@@ -295,11 +298,13 @@ Module FTP_Funzioni
 
         Catch ex As WebException
             VisualizzaErrori("Err. web ex fine download", ex.Message)
+            FineDownLoad = False
         Catch ex As Exception
             VisualizzaErrori("Err. FTP_Fine_down FileFtp", ex.Message)
+            FineDownLoad = False
         End Try
 
-        Return 0
+        Return FineDownLoad
     End Function
     ' check per nome file ovvero se il nome comprende azienda, numdisk e idpc
     Public Function CheckRemoteFolder(ByVal sRemotePath As String, ByVal sCheckRemoteFile As String) As String
@@ -362,7 +367,7 @@ Module FTP_Funzioni
             ftpRequest = FtpWebRequest.Create(ftpFolder & "/" & sSoloNomeFileRemote)
             ftpRequest.Method = "DELE"
             ftpRequest.Credentials = ftpCredentials
-            ftpRequest.GetResponse()
+            ftpRequest.GetResponse().Close()
         Catch ex As WebException
             VisualizzaErrori("web ex delete", ex.Message)
         Catch ex As Exception
@@ -380,14 +385,17 @@ Module FTP_Funzioni
             ftpReq.Method = WebRequestMethods.Ftp.Rename
             ftpReq.RenameTo = sRemoteFileNew
             Dim response As FtpWebResponse = ftpReq.GetResponse()
+            response.Close()
         Catch ex As WebException
             VisualizzaErrori("web ex rename", ex.Message)
+            Return False
         Catch ex As Exception
             VisualizzaErrori("FTP_Funz rename remote file", ex.Message)
+            Return False
         End Try
 
 
-        Return 0
+        Return True
     End Function
 
     ' crea o aggiorna un gruppo e invia a ogni centro l'elenco del gruppo

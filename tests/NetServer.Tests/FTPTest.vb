@@ -43,8 +43,12 @@ Public Class FTPTest
     End Sub
 
     <Fact>
-    Public Sub DownLoadFileFTPConPasswordErrataRestituisceFalse()
+    Public Sub DownLoadFileFTPNonRiuscitoRestituisceFalse()
+        ' uno zip rovinato non si scompatta: False, e resta sul server
         File.WriteAllText(CARTELLA_FTP & "/Ditta_PC01_HD123.zip", "x")
+        Assert.False(DownLoadFileFTP(SERVER_FTP.TrimEnd("/"c), "c:/bratator/netserver/ftp_server", "Ditta_PC01_HD123.zip", True, ""))
+        Assert.True(File.Exists(CARTELLA_FTP & "/Ditta_PC01_HD123.zip"))
+
         PASSWORD_FTP = "sbagliata"
         Assert.False(DownLoadFileFTP(SERVER_FTP.TrimEnd("/"c), "c:/bratator/netserver/ftp_server", "Ditta_PC01_HD123.zip", True, ""))
         File.Delete(CARTELLA_FTP & "/Ditta_PC01_HD123.zip")
