@@ -34,14 +34,15 @@ Module ModuleFE
             ' resets it. It is exactly "OK:" on success and "NOK:" followed by the message on
             ' failure, so one of the two branches always runs.
             If RISPOSTA_FUNZ_REST = "OK:" Then
+                ' Indexing by key relies on late binding over the Dictionary(Of String, Object)
+                ' that DeserializeObject returns for a JSON object. An empty response yields a
+                ' status code instead, and this line then throws into the Catch below before
+                ' any .OK file is opened.
+                RisultatoFunz = Convert.ToString(Risposta("Descrizione"))
                 ' Example result path: "c:/cmd/job1.cmd" becomes "c:/cmd/job1.OK". Only the
                 ' extension is matched without regard to case, so the folder stays as given.
                 ' Append is False, so an earlier result file is overwritten.
                 ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".OK", Compare:=CompareMethod.Text), False)
-                ' Indexing by key relies on late binding over the Dictionary(Of String, Object)
-                ' that DeserializeObject returns for a JSON object. An empty response yields a
-                ' status code instead, and this line then throws into the Catch below.
-                RisultatoFunz = Convert.ToString(Risposta("Descrizione"))
                 ' The .OK layout is three lines, in order: Descrizione, Esito, Nome.
                 ObjWrite.WriteLine(RisultatoFunz)
                 ObjWrite.WriteLine(Convert.ToString(Risposta("Esito")))
@@ -78,15 +79,15 @@ Module ModuleFE
     Public Function RiceviFatturePassive(ByVal sPathFileComandi As String) As Object
         Try
             Dim Risposta As Object
-            ' No payload is passed, so GenericREST_Function falls back to its no-JSON body.
-            Risposta = GenericREST_Function("MassiveDownload_GetFile", Nothing)
+            ' The command's LocalFileName carries the id of the file to download.
+            Risposta = GenericREST_Function("MassiveDownload_GetFile", FileScambio.LocalFileName)
 
             Dim ObjWrite As StreamWriter
             If RISPOSTA_FUNZ_REST = "OK:" Then
                 ' The .OK layout here is four lines, in order: FileName, Content, Base64Content,
                 ' OptInfo.
-                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".OK", Compare:=CompareMethod.Text), False)
                 Dim NomeFile as string = Convert.ToString(Risposta("FileName"))
+                ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".OK", Compare:=CompareMethod.Text), False)
                 ObjWrite.WriteLine(NomeFile)
                 ObjWrite.WriteLine(Convert.ToString(Risposta("Content")))
                 ObjWrite.WriteLine(Convert.ToString(Risposta("Base64Content")))
@@ -240,7 +241,7 @@ Module ModuleFE
         System.Diagnostics.Debugger.Break()
     End Sub
     Public Sub Utente_C03_DocEmessoSingoloByNomeFile()
-        Dim res = GenericREST_Function("Info_DocEmessoSingoloByNomeFile", "IT02695070785_05MUK.xml")
+        Dim res = GenericREST_Function2("Info_DocEmessoSingoloByNomeFile", "IT02695070785_05MUK.xml")
         System.Diagnostics.Debugger.Break()
     End Sub
     Public Sub Utente_C04_Output_DocEmessi()
@@ -303,7 +304,7 @@ Module ModuleFE
         System.Diagnostics.Debugger.Break()
     End Sub
     Public Sub Utente_F03_Conservazione_GetPacchetto()
-        Dim res = GenericREST_Function("Conservazione_GetPacchetto", "pda:19059883044370525_964009")
+        Dim res = GenericREST_Function2("Conservazione_GetPacchetto", "pda:19059883044370525_964009")
         Dim base64_string As String = res("Base64Content").ToString()
         Dim bytes = Convert.FromBase64String(base64_string)
         System.IO.File.WriteAllBytes("C:\Conservazione.zip", bytes)

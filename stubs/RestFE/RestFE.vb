@@ -1,7 +1,8 @@
 ' Stand-in of the e-invoicing REST service for local runs and tests (not the real service).
 ' Only the two operations NetServer sends: InviaDocumentoSingolo stores the decoded XML under a new
-' name in <cartella>/inviati; MassiveDownload_GetFile hands out the oldest file of <cartella>/ricevuti
-' and moves it to <cartella>/scaricati. Authorization must be Base64("utente|password").
+' name in <cartella>/inviati; MassiveDownload_GetFile takes the file's id as its JSON body (2502), hands
+' out <cartella>/ricevuti/2502.* and moves it to <cartella>/scaricati. Authorization must be
+' Base64("utente|password").
 ' Uso: mono RestFE.exe http://127.0.0.1:8085/FatturazioneXmlUser.svc/rest/ utente password cartella
 Imports System.Net
 Imports System.Text
@@ -60,7 +61,8 @@ Module RestFE
                 Scrivi(oContesto.Response, 200, oJson.Serialize(New Dictionary(Of String, Object) From {
                     {"Descrizione", "Documento ricevuto: " & bDocumento.Length & " byte"}, {"Esito", "OK"}, {"Nome", sNome}}))
             Case "MassiveDownload_GetFile"
-                Dim oFile = New DirectoryInfo(Path.Combine(sCartella, "ricevuti")).GetFiles().OrderBy(Function(f) f.LastWriteTimeUtc).ThenBy(Function(f) f.Name).FirstOrDefault()
+                Dim sId = Convert.ToString(oJson.DeserializeObject(sCorpo))
+                Dim oFile = New DirectoryInfo(Path.Combine(sCartella, "ricevuti")).GetFiles(sId & ".*").FirstOrDefault()
                 If oFile Is Nothing Then
                     Scrivi(oContesto.Response, 404, "Nessun documento da scaricare")
                     Return

@@ -6,10 +6,10 @@ Public Class FatturaTest
     End Sub
 
     ' il .cmd come lo scrive l'applicazione; InviaFileFTP lo esegue e lo cancella
-    Private Function Esegui(ByVal sNome As String, ByVal sComando As String) As String
+    Private Function Esegui(ByVal sNome As String, ByVal sComando As String, Optional ByVal sFile As String = "fattura.xml") As String
         Directory.CreateDirectory("c:/bratator/fatture")
         File.WriteAllText("c:/bratator/fatture/fattura.xml", "<?xml version=""1.0""?><FatturaElettronica><Numero>7</Numero></FatturaElettronica>")
-        FileScambio = New ClsFileScambio With {.Comando = sComando, .CreaZIP = "0", .LocalFileName = "fattura.xml",
+        FileScambio = New ClsFileScambio With {.Comando = sComando, .CreaZIP = "0", .LocalFileName = sFile,
             .LocalPath = "c:/bratator/fatture", .FatturaElettronica = "1"}
         Dim sCmd = "c:/bratator/netserver/ftp_server/" & sNome & ".cmd"
         ScriviFileComandi(sCmd)
@@ -46,12 +46,14 @@ Public Class FatturaTest
         For Each f In Directory.GetFiles(sCartellaRest & "/ricevuti")
             File.Delete(f)
         Next
-        File.WriteAllText(sCartellaRest & "/ricevuti/passiva1.xml", "<Fattura>passiva</Fattura>")
+        File.WriteAllText(sCartellaRest & "/ricevuti/1000.xml", "<Fattura>altra</Fattura>")
+        File.WriteAllText(sCartellaRest & "/ricevuti/2502.xml", "<Fattura>passiva</Fattura>")
 
-        Dim righe = File.ReadAllLines(Esegui("rx1", "Rx_FE_Passive") & ".OK")
-        Assert.Equal("passiva1.xml", righe(0))
+        ' il servizio riceve l'id del file chiesto dal comando
+        Dim righe = File.ReadAllLines(Esegui("rx1", "Rx_FE_Passive", "2502") & ".OK")
+        Assert.Equal("2502.xml", righe(0))
         Assert.Equal("<Fattura>passiva</Fattura>", Text.Encoding.UTF8.GetString(Convert.FromBase64String(righe(2))))
 
-        Assert.Contains("404", File.ReadAllLines(Esegui("rx2", "Rx_FE_Passive") & ".NOK")(0))
+        Assert.Contains("404", File.ReadAllLines(Esegui("rx2", "Rx_FE_Passive", "2502") & ".NOK")(0))
     End Sub
 End Class
