@@ -178,7 +178,7 @@ Module Excel_Funzioni
                     'Scrivo primo foglio excel; fuori dal workbook gestito ogni foglio ha il suo Excel
                     If Not RegistraFoglioExcel(arrDati0, sSheetNoTotali, bManageWorkBook, k, iNumeroColonne, NumRecExcel, sTracciato,
                              True, Not bInit, True, sFileToWorkbook) Then LeggiTxtScriviExcel = False
-                    bExcelAperto = True
+                    bExcelAperto = bInit
                     ' The array is cleared so rows of the previous sheet cannot show through when
                     ' a shorter sheet follows.
                     AzzeraMatrice(arrDati0)
