@@ -252,7 +252,7 @@ Module FTP_Funzioni
     End Function
 
 
-    '+++++++По окончании скачивания файла++++++++++
+    '+++++++ fine del download del file ++++++++++
     Public Function FineDownLoad(sRigaFile As String)
         Dim wclient As New WebClient
         Dim sLocalFile As String
@@ -274,7 +274,7 @@ Module FTP_Funzioni
                 End If
 
                 Pausa(2)
-                ' các hệ thống tệp ổ đĩa + máy tính cần thời gian để điều chỉnh còn thiếu exception io file in uso
+                ' il file system del disco ha bisogno di tempo per assestarsi, altrimenti exception io file in uso
                 File.Copy(sFileTemp, sTempFile)
                 Pausa(2)
                 ' rename
