@@ -296,7 +296,7 @@ Module Excel_Funzioni
                              ByVal bModificaFile As Boolean, ByVal sFileExcelToRead As String) As Boolean
 
         Dim sFileExcelTest, sTesto As String
-        Dim sIDOperazione As Long
+        Dim lIDOperazione As Long
         Dim sNomeCol, sAllineamento, sFormatCampo As String
         Dim iValoreSplit As Integer
 
@@ -318,9 +318,9 @@ Module Excel_Funzioni
             ' "Sheet 1" always forces a new workbook, whatever the caller asked for.
             If sNomeFoglio = "Sheet 1" Then bModificaFile = False
 
-            sIDOperazione = MainForm.GeneraCodiceProgressivo()
+            lIDOperazione = MainForm.GeneraCodiceProgressivo()
             ' A progressive code keeps output names distinct across runs.
-            sFileExcelTest = AREA_LAVORO_PROGRAMMA & "/Excel/FileExcel" & sIDOperazione & ".xlsx"
+            sFileExcelTest = AREA_LAVORO_PROGRAMMA & "/Excel/FileExcel" & lIDOperazione & ".xlsx"
 
             If bOpenExcel = True Then
 

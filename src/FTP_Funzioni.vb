@@ -175,28 +175,28 @@ Module FTP_Funzioni
             End If
 
             ' crea file OK
-            Dim fileReader As System.IO.StreamWriter
-            fileReader = My.Computer.FileSystem.OpenTextFileWriter(
+            Dim fileWriter As System.IO.StreamWriter
+            fileWriter = My.Computer.FileSystem.OpenTextFileWriter(
                     "c:/bratator/netserver/ftp_server/" & Replace(UCase(sNomeFileZip), ".ZIP", ".OK"), True)
-            fileReader.WriteLine("OK")
-            fileReader.Close()
+            fileWriter.WriteLine("OK")
+            fileWriter.Close()
 
             UPLOAD_IN_CORSO = False
 
         Catch ex As WebException
-            Dim fileReader As System.IO.StreamWriter
-            fileReader = My.Computer.FileSystem.OpenTextFileWriter(
+            Dim fileWriter As System.IO.StreamWriter
+            fileWriter = My.Computer.FileSystem.OpenTextFileWriter(
                 "c:/bratator/netserver/ftp_server/Problemi.nok", True)
-            fileReader.WriteLine("NOK")
-            fileReader.Close()
+            fileWriter.WriteLine("NOK")
+            fileWriter.Close()
             VisualizzaErrori("Web ex fine upload", ex.Message)
             UPLOAD_IN_CORSO = False
         Catch ex As Exception
-            Dim fileReader As System.IO.StreamWriter
-            fileReader = My.Computer.FileSystem.OpenTextFileWriter(
+            Dim fileWriter As System.IO.StreamWriter
+            fileWriter = My.Computer.FileSystem.OpenTextFileWriter(
                 "c:/bratator/netserver/ftp_server/Problemi.nok", True)
-            fileReader.WriteLine("NOK")
-            fileReader.Close()
+            fileWriter.WriteLine("NOK")
+            fileWriter.Close()
             VisualizzaErrori("FTP_Funz fineuploadFileFtp", ex.Message)
             UPLOAD_IN_CORSO = False
         End Try
@@ -254,14 +254,12 @@ Module FTP_Funzioni
 
     '+++++++ fine del download del file ++++++++++
     Public Function FineDownLoad(sRigaFile As String)
-        Dim wclient As New WebClient
         Dim sLocalFile As String
 
         Dim sFileTemp As String
-        Dim SrvUri As String
         Dim sTempFile As String
         sFileTemp = "c:/bratator/netserver/" & "TempFile.txt"
-        SrvUri = MainForm.TxtLocalPath.Text & "/" & MainForm.TxtNomeFile.Text
+        sLocalFile = MainForm.TxtLocalPath.Text & "/" & MainForm.TxtNomeFile.Text
         sTempFile = MainForm.TxtLocalPath.Text & "/" & "FileTemp.txt"
         Try
             If sRigaFile <> "" Then
@@ -269,8 +267,8 @@ Module FTP_Funzioni
                     Kill(sTempFile)
                 End If
 
-                If File.Exists(SrvUri) Then
-                    Kill(SrvUri)
+                If File.Exists(sLocalFile) Then
+                    Kill(sLocalFile)
                 End If
 
                 Pausa(2)
@@ -278,12 +276,12 @@ Module FTP_Funzioni
                 File.Copy(sFileTemp, sTempFile)
                 Pausa(2)
                 ' rename
-                File.Move(sTempFile, SrvUri)
+                File.Move(sTempFile, sLocalFile)
 
-                If InStr(1, UCase(SrvUri), ".ZIP") > 0 Then
+                If InStr(1, UCase(sLocalFile), ".ZIP") > 0 Then
                     Directory.Delete(sAreaAppoggio, True)
                     MkDir(sAreaAppoggio)
-                    ZipFile.ExtractToDirectory(SrvUri, sAreaAppoggio)
+                    ZipFile.ExtractToDirectory(sLocalFile, sAreaAppoggio)
                 End If
 
                 FineDownLoad = True
@@ -320,8 +318,8 @@ Module FTP_Funzioni
 
             Dim sNomeCartellaCliente As String
             Dim Rifer As Integer
-            Using reader As FtpWebResponse = DirectCast(ftpRequest.GetResponse, FtpWebResponse)
-                Using responseStream As Stream = reader.GetResponseStream()
+            Using response As FtpWebResponse = ftpRequest.GetResponse
+                Using responseStream As Stream = response.GetResponseStream()
                     Using streamReader As StreamReader = New StreamReader(responseStream)
                         If sCheckRemoteFile = "" Then
                             sNomeCartellaCliente = INFO_RAGIONE_SOCIALE & "_" & INFO_NOME_PC & "_" & INFO_NUMERO_HARD_DISK
@@ -441,9 +439,9 @@ Module FTP_Funzioni
                 End If
 
                 ' creazione file da ciclare per centro
-                Dim fileReader As System.IO.StreamWriter
+                Dim fileWriter As System.IO.StreamWriter
                 ''in sovrascrittura true 
-                fileReader = New System.IO.StreamWriter(
+                fileWriter = New System.IO.StreamWriter(
                             "c:/bratator/Gruppo.txt", False, System.Text.Encoding.Default)
 
                 selectGruppo = "SELECT * FROM Gruppi WHERE NomeGruppo = ? "
@@ -460,15 +458,15 @@ Module FTP_Funzioni
                     sNumHD = Trim(readerG("NumHD").ToString())
                     sMaster = readerG("Master").ToString()
 
-                    fileReader.WriteLine(sNomeGruppo)
-                    fileReader.WriteLine(sNomeCentroRemoto)
-                    fileReader.WriteLine(sRagioneSociale)
-                    fileReader.WriteLine(sNomePC)
-                    fileReader.WriteLine(sNumHD)
-                    fileReader.WriteLine(sMaster)
+                    fileWriter.WriteLine(sNomeGruppo)
+                    fileWriter.WriteLine(sNomeCentroRemoto)
+                    fileWriter.WriteLine(sRagioneSociale)
+                    fileWriter.WriteLine(sNomePC)
+                    fileWriter.WriteLine(sNumHD)
+                    fileWriter.WriteLine(sMaster)
                     Call DisplayList("Gruppo:" & sNomeGruppo, "  Centro:" & sNomeCentroRemoto)
                 End While
-                fileReader.Close()
+                fileWriter.Close()
                 selectGruppo = "SELECT * FROM Gruppi WHERE NomeGruppo = ? "
                 Dim cmdSelect As New OleDbCommand(selectGruppo, conn)
                 cmdSelect.Parameters.AddWithValue("@NomeGruppo", FileScambio.CC)

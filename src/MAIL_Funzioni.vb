@@ -22,12 +22,12 @@ Module Mail_Funzioni
             End With
             TIME_OUT_TRASMISSIONE = 100000
             If sAttach1 <> "" Then
-                Dim x As New IO.FileInfo(sAttach1)
-                Dim ff As Long = x.Length
+                Dim infoAllegato As New IO.FileInfo(sAttach1)
+                Dim lDimAllegato As Long = infoAllegato.Length
                 ' Timeout in milliseconds is four times the first attachment's size in bytes, with
                 ' a floor of 100000 (100 s). A 1,000,000 byte file gives 4,000,000 ms. Only the
                 ' first attachment is counted.
-                If ff / 0.25 > TIME_OUT_TRASMISSIONE Then TIME_OUT_TRASMISSIONE = ff / 0.25
+                If lDimAllegato / 0.25 > TIME_OUT_TRASMISSIONE Then TIME_OUT_TRASMISSIONE = lDimAllegato / 0.25
             End If
             MailSMTP.Timeout = TIME_OUT_TRASMISSIONE
             MailSMTP.Credentials = New System.Net.NetworkCredential(USER_MAIL, PASSWORD_MAIL)

@@ -357,10 +357,10 @@ Module ModuleFE
                 os.Write(bytes, 0, bytes.Length)
                 os.Close()
             Else
-                Dim param0 = Encoding.UTF8.GetBytes(jsonString)
-                request.ContentLength = param0.Length
+                Dim bytes = Encoding.UTF8.GetBytes(jsonString)
+                request.ContentLength = bytes.Length
                 Dim os = request.GetRequestStream()
-                os.Write(param0, 0, param0.Length)
+                os.Write(bytes, 0, bytes.Length)
                 os.Close()
             End If
             ' Non-success HTTP statuses make GetResponse raise a WebException, so service errors

@@ -4,7 +4,7 @@ Public Class frmInfo
         TimerProgressBar.Start()
     End Sub
 
-    Private Sub TimerProgressBar_Tickc(sender As Object, e As EventArgs) Handles TimerProgressBar.Tick
+    Private Sub TimerProgressBar_Tick(sender As Object, e As EventArgs) Handles TimerProgressBar.Tick
         Try
 
             ' Restart at Maximum so the bar keeps looping; default Maximum 100 at 200 ms gives
