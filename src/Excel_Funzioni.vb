@@ -101,7 +101,7 @@ Module Excel_Funzioni
                         ' Managed mode suppresses the file name and account rows and sends the
                         ' final write to the fixed workbook.
                         bNoTotali = True
-                        bManageWorkBook = CBool(IIf(InStr(1, sManageWorkBook, "OverWrite") > 0, True, False))
+                        bManageWorkBook = InStr(1, sManageWorkBook, "OverWrite") > 0
                         bInit = True
                     End If
 
@@ -205,7 +205,7 @@ Module Excel_Funzioni
 
                     ' Reading stops after the row stored at index NUM_REC_EXCEL. That index is
                     ' still inside arrDati0, whose bounds are 0 to NUM_REC_EXCEL.
-                    bSheetOk = IIf(k < NUM_REC_EXCEL, True, False)
+                    bSheetOk = k < NUM_REC_EXCEL
 
                     VetSplit = Split(sRiga, "|")
                     VetSplit1 = Split(sTracciato, "|")
@@ -217,7 +217,7 @@ Module Excel_Funzioni
 
                         ' Tokens shorter than 5 characters count as text. Otherwise only the first
                         ' three characters are compared, so date fields match on "Dat".
-                        sFormatCol = CStr(IIf(Len(VetSplit1(j)) >= 5, Left(VetSplit1(j), 3), "Str"))
+                        sFormatCol = If(Len(VetSplit1(j)) >= 5, Left(VetSplit1(j), 3), "Str")
 
                         If (sFormatCol = "Val" Or sFormatCol = "Num") And (IsNumeric(sValCarRiga) = True) Then
                             rDouble = CDbl(sValCarRiga)
@@ -334,7 +334,6 @@ Module Excel_Funzioni
             End If
 
             If bModificaFile = True Then
-                excelWorksheet = excelWorkbook.activesheet
                 excelWorksheet = excelWorkbook.Worksheets(sNomeFoglio)
 
                 ' Row 1 of an existing sheet is kept, and only columns A to Z are cleared. For

@@ -90,7 +90,6 @@ Module FTP_Funzioni
             Dim i As Integer
             Dim sNomeFileSoloNome As String = ""
             Dim sPathSenzaNome As String = ""
-            Dim sTempFile As String
             For i = Len(sRemoteFile) To 1 Step -1
                 If Mid(sRemoteFile, i, 1) = "/" Then
                     sNomeFileSoloNome = Mid(sRemoteFile, i + 1)
@@ -99,7 +98,6 @@ Module FTP_Funzioni
                     Exit For
                 End If
             Next
-            sTempFile = sPathSenzaNome & "/" & "FileTxUpLoad" & sNomeFileSoloNome
             Call DisplayList("UpLoad ftp", sNomeFileSoloNome)
             MainForm.TxtRemotePath.Text = sPathSenzaNome
             MainForm.TxtLocalPath.Text = sLocalFile
@@ -110,18 +108,14 @@ Module FTP_Funzioni
             wClient.Credentials = New NetworkCredential(USER_FTP, PASSWORD_FTP)
             wClient.UploadFileAsync(SrvUri, sLocalFile)
 
-            UpLoadFileFTP = True
-
             UPLOAD_IN_CORSO = True
             Return True
         Catch ex As WebException
             VisualizzaErrori("Web  ex upload", ex.Message)
-            UpLoadFileFTP = False
             UPLOAD_IN_CORSO = False
             Return False
         Catch ex As Exception
             VisualizzaErrori("FTP_Funz uploadFileFtp", ex.Message)
-            UpLoadFileFTP = False
             UPLOAD_IN_CORSO = False
             Return False
         End Try
@@ -308,10 +302,9 @@ Module FTP_Funzioni
     Public Function CheckRemoteFolder(ByVal sRemotePath As String, ByVal sCheckRemoteFile As String) As String
         CheckRemoteFolder = ""
         Try
-            Dim ftpFolder As String = sRemotePath
             Dim ftpCredentials As New NetworkCredential(USER_FTP, PASSWORD_FTP)
 
-            Dim ftpRequest As FtpWebRequest = FtpWebRequest.Create(New Uri(ftpFolder))
+            Dim ftpRequest As FtpWebRequest = FtpWebRequest.Create(New Uri(sRemotePath))
             ftpRequest.UsePassive = False
             ftpRequest.Method = "NLST"
             ftpRequest.Credentials = ftpCredentials
@@ -355,14 +348,10 @@ Module FTP_Funzioni
 
     Public Function DeleteRemoteFile(ByVal sRemotePath As String, ByVal sSoloNomeFileRemote As String)
         Try
-            Dim ftpFolder As String = sRemotePath
             Dim ftpCredentials As New NetworkCredential(USER_FTP, PASSWORD_FTP)
 
-            Dim ftpRequest As FtpWebRequest = FtpWebRequest.Create(ftpFolder)
-            ftpRequest.Method = "NLST"
-            ftpRequest.Credentials = ftpCredentials
             ' con questa poso eliminare un file
-            ftpRequest = FtpWebRequest.Create(ftpFolder & "/" & sSoloNomeFileRemote)
+            Dim ftpRequest As FtpWebRequest = FtpWebRequest.Create(sRemotePath & "/" & sSoloNomeFileRemote)
             ftpRequest.Method = "DELE"
             ftpRequest.Credentials = ftpCredentials
             ftpRequest.GetResponse().Close()
@@ -433,7 +422,7 @@ Module FTP_Funzioni
                     cmdInsert.Parameters.AddWithValue("@RagioneSociale", Trim(FileScambio.RagioneSociale))
                     cmdInsert.Parameters.AddWithValue("@NomePC", Trim(FileScambio.NomePC))
                     cmdInsert.Parameters.AddWithValue("@NumHD", Trim(FileScambio.NumeroHarDisk))
-                    cmdInsert.Parameters.AddWithValue("@Master", IIf(FileScambio.LocalPath = "0", False, True))
+                    cmdInsert.Parameters.AddWithValue("@Master", FileScambio.LocalPath <> "0")
                     cmdInsert.ExecuteNonQuery()
 
                 End If
@@ -526,7 +515,7 @@ Module FTP_Funzioni
                 Using cmd As New OleDbCommand(query, conn)
                     cmd.Parameters.AddWithValue("@NomeGruppo", FileScambio.CC)
                     cmd.Parameters.AddWithValue("@NomeCentroRemoto", FileScambio.BC)
-                    Dim rowsAffected As Integer = cmd.ExecuteNonQuery()
+                    cmd.ExecuteNonQuery()
                 End Using
                 conn.Close()
             End Using

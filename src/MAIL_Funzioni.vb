@@ -31,7 +31,6 @@ Module Mail_Funzioni
             End If
             MailSMTP.Timeout = TIME_OUT_TRASMISSIONE
             MailSMTP.Credentials = New System.Net.NetworkCredential(USER_MAIL, PASSWORD_MAIL)
-            Mail = New MailMessage()
             ' The sending address is always the mailbox account; sMittente only supplies the
             ' display name.
             Mail.From = New System.Net.Mail.MailAddress(USER_MAIL, sMittente)
@@ -58,11 +57,10 @@ Module Mail_Funzioni
 
             MailSMTP.Send(Mail)
 
-            ' The Boolean result turns 1 into True and 0 into False.
-            Return 1 'ok invio mail
+            Return True 'ok invio mail
         Catch ex As Exception
             VisualizzaErrori("MailFunz  " & "SendMail", ex.Message)
-            Return 0
+            Return False
         Finally
             ' Disposing the attachments releases their files; under Mono disposing the message
             ' alone leaves them open until the garbage collector runs.
@@ -169,7 +167,6 @@ Module Mail_Funzioni
                 .Port = 587
             End With
             MailSMTP.Credentials = New System.Net.NetworkCredential(USER_MAIL, PASSWORD_MAIL)
-            Mail = New MailMessage()
             Mail.From = New System.Net.Mail.MailAddress(USER_MAIL, sMittente)
             sDestinatario = IIf(bMailServer, USER_MAIL, sDestinatario)
             Mail.To.Add(sDestinatario)
@@ -190,10 +187,10 @@ Module Mail_Funzioni
 
             Await MailSMTP.SendMailAsync(Mail)
 
-            Return 1 'ok invio mail
+            Return True 'ok invio mail
         Catch ex As Exception
             VisualizzaErrori("MailFunz  " & "SendMail", ex.Message)
-            Return 0
+            Return False
         Finally
             If Mail IsNot Nothing Then Mail.Attachments.Dispose()
             If Mail IsNot Nothing Then Mail.Dispose()

@@ -379,9 +379,7 @@ Module ModuleFE
             ser.MaxJsonLength = Integer.MaxValue
             ' A JSON object comes back as Dictionary(Of String, Object) and a JSON array as
             ' Object(), so callers index by key or position.
-            Dim ris As Object = ser.DeserializeObject(result)
-
-            Return ris
+            Return ser.DeserializeObject(result)
 
         Catch wEx As WebException
             VisualizzaErrori("Web  exception", wEx.Message)

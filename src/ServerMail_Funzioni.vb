@@ -28,11 +28,10 @@ Module ServerMail_Funzioni
             ' Legge comandi da svolgere da File di testo (.inv)
             LeggiComandiMailServer = LeggiFileComandi(sFileCmd)
             If LeggiComandiMailServer = False Then
-                LeggiComandiMailServer = False
                 Exit Function
             End If
 
-            bConfermaRicezione = IIf(InStr(1, UCase(FileScambio.Comando), "SENDMAIL") > 0, False, True)
+            bConfermaRicezione = InStr(1, UCase(FileScambio.Comando), "SENDMAIL") = 0
             sFileStat = sFileCmd
             For i = Len(sFileCmd) To 1 Step -1
                 If Mid(sFileCmd, i, 1) = "\" Or Mid(sFileCmd, i, 1) = "/" Then
