@@ -235,8 +235,3 @@ Module ServerMail_Funzioni
     End Function
 
 End Module
-
-Namespace Microsoft
-    Friend Class Office
-    End Class
-End Namespace
