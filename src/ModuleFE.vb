@@ -86,7 +86,7 @@ Module ModuleFE
             If RISPOSTA_FUNZ_REST = "OK:" Then
                 ' The .OK layout here is four lines, in order: FileName, Content, Base64Content,
                 ' OptInfo.
-                Dim NomeFile as string = Convert.ToString(Risposta("FileName"))
+                Dim NomeFile As String = Convert.ToString(Risposta("FileName"))
                 ObjWrite = My.Computer.FileSystem.OpenTextFileWriter(Replace(sPathFileComandi, ".CMD", ".OK", Compare:=CompareMethod.Text), False)
                 ObjWrite.WriteLine(NomeFile)
                 ObjWrite.WriteLine(Convert.ToString(Risposta("Content")))
